@@ -1,0 +1,6 @@
+Partial Class frmConfirmOverwrite
+    Inherits Windows.Forms.Form
+
+    Private _checkedList As CheckedListBox
+
+End Class
