@@ -24,7 +24,7 @@ Public Class AbonamentCrypto
     Public Shared Function Cripteaza(text As String, cheie As String) As Byte()
         Dim continut As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
         Dim salt As Byte() = New Byte(SaltSize - 1) {}
-        RandomNumberGenerator.Fill(salt)
+        RandomNumberGenerator.Create().GetBytes(salt)
 
         Dim keys = DeriveKeys(cheie, salt)
 
@@ -105,7 +105,7 @@ Public Class AbonamentCrypto
             End Using
 
             ' Comparare constant-time
-            If Not CryptographicOperations.FixedTimeEquals(hmacMellonat, hmacCalculat) Then
+            If Not FixedTimeEquals(hmacMellonat, hmacCalculat) Then
                 Return Nothing
             End If
 
@@ -132,12 +132,11 @@ Public Class AbonamentCrypto
     ' ======================================================================
     Public Shared Function DeriveKeys(passphrase As String,
                                       salt As Byte()) As (Byte(), Byte())
-        Dim derivedKey As Byte() = Rfc2898DeriveBytes.Pbkdf2(
-            password:=System.Text.Encoding.UTF8.GetBytes(If(passphrase, "")),
-            salt:=salt,
-            iterations:=Pbkdf2Iterations,
-            hashAlgorithm:=HashAlgorithmName.SHA256,
-            outputLength:=64)
+        Dim derivedKey As Byte()
+        Using pbkdf2 As New Rfc2898DeriveBytes(System.Text.Encoding.UTF8.GetBytes(If(passphrase, "")),
+                                               salt, Pbkdf2Iterations, HashAlgorithmName.SHA256)
+            derivedKey = pbkdf2.GetBytes(64)
+        End Using
 
         Dim aesKey As Byte() = New Byte(31) {}
         Dim hmacKey As Byte() = New Byte(31) {}
@@ -220,7 +219,7 @@ Public Class AbonamentCrypto
                 hmacCalculat = hmac.ComputeHash(payload)
             End Using
 
-            If Not CryptographicOperations.FixedTimeEquals(hmacMellonat, hmacCalculat) Then
+            If Not FixedTimeEquals(hmacMellonat, hmacCalculat) Then
                 Return Nothing
             End If
 
@@ -245,7 +244,7 @@ Public Class AbonamentCrypto
     '  UTILITAR: SHA-256
     ' ======================================================================
     Public Shared Function ComputeSha256Hex(text As String) As String
-        Dim hash As Byte() = SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(If(text, "")))
+        Dim hash As Byte() = SHA256.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(If(text, "")))
         Dim sb As New StringBuilder(hash.Length * 2)
         For Each b As Byte In hash
             sb.Append(b.ToString("x2"))
@@ -259,6 +258,18 @@ Public Class AbonamentCrypto
     ' ======================================================================
     Public Shared Function GetCacheFileName(sn As String) As String
         Return ComputeSha256Hex(sn) & ".bkc"
+    End Function
+
+    ' ======================================================================
+    '  UTILITAR: comparare in timp constant (nu se opreste la prima diferenta)
+    ' ======================================================================
+    Public Shared Function FixedTimeEquals(a As Byte(), b As Byte()) As Boolean
+        If a.Length <> b.Length Then Return False
+        Dim diferenta As Integer = 0
+        For i As Integer = 0 To a.Length - 1
+            diferenta = diferenta Or (CInt(a(i)) Xor CInt(b(i)))
+        Next
+        Return diferenta = 0
     End Function
 
 End Class

@@ -52,7 +52,7 @@ Public NotInheritable Class AccesDosare
                     If Not r.Read() Then Return RezultatAutentificare.Gresit
                     Dim pwd = r.GetString(3).Trim()
                     If pwd.Length = 0 Then Return RezultatAutentificare.FaraParola
-                    If Not CryptographicOperations.FixedTimeEquals(Encoding.ASCII.GetBytes(Md5Hex(If(parola, ""))), Encoding.ASCII.GetBytes(pwd.ToLowerInvariant())) Then
+                    If Not AbonamentCrypto.FixedTimeEquals(Encoding.ASCII.GetBytes(Md5Hex(If(parola, ""))), Encoding.ASCII.GetBytes(pwd.ToLowerInvariant())) Then
                         Return RezultatAutentificare.Gresit
                     End If
                     utilizator = New UtilizatorPriratia With {

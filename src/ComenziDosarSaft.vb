@@ -31,7 +31,7 @@ Public NotInheritable Class ComenziDosarSaft
         ' CR is removed and Nothing is hashed as "", so "a\r\nb" and "a\nb" give the same
         ' lowercase hash. These hashes are compared with the md5 values and previous-version
         ' keys in the JSON.
-        Return Convert.ToHexString(System.Security.Cryptography.MD5.HashData(System.Text.Encoding.UTF8.GetBytes(If(t, "").Replace(vbCr, "")))).ToLowerInvariant
+        Return BitConverter.ToString(System.Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(If(t, "").Replace(vbCr, "")))).Replace("-", "").ToLowerInvariant
     End Function
 
     ''' <summary>Aduce in dosar comenzile predefinite ale grupului, fie ca sectiunile respective lipsesc

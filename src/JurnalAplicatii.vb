@@ -53,7 +53,7 @@ Public NotInheritable Class JurnalAplicatii
             cmd.ExecuteNonQuery()
         End Using
         ' Failures here are ignored so that logging goes on without the index or the grants.
-        For Each sql In {$"CREATE INDEX IF NOT EXISTS priratia_jurnal_aplicatii_moment_idx ON {TABEL} (moment)",
+        For Each sql As String In {$"CREATE INDEX IF NOT EXISTS priratia_jurnal_aplicatii_moment_idx ON {TABEL} (moment)",
                          $"GRANT ALL ON TABLE {TABEL} TO priratia_admins",
                          "GRANT ALL ON SEQUENCE public.priratia_jurnal_aplicatii_id_seq TO priratia_admins"}
             Try
@@ -84,7 +84,7 @@ Public NotInheritable Class JurnalAplicatii
                                    If(utilizator, ""), If(statie, ""), If(utilizatorWindows, ""), If(eveniment, ""), If(rezultat, ""), If(dosar, ""), If(detalii, ""))
         Using sha = SHA256.Create()
             ' The result is 64 lowercase hex characters.
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(continut))).ToLowerInvariant()
+            Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(continut))).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 

@@ -88,8 +88,8 @@ Partial Public Class frmMain
             ' Telemetry is sent before the subscription state is acted on, so refused states are
             ' reported as well.
             TrimiteTelemetrieLicenta(versiune, stareAbonament.ToString())
-            ' Only OK and GRATIE let the application continue.
-            If stareAbonament <> AbonamentManager.StareAbonament.OK AndAlso _
+            ' Only ACTIV and GRATIE let the application continue.
+            If stareAbonament <> AbonamentManager.StareAbonament.ACTIV AndAlso _
                stareAbonament <> AbonamentManager.StareAbonament.GRATIE Then
                 Application.Exit()
                 Exit Sub
@@ -145,7 +145,7 @@ Partial Public Class frmMain
             End If
 
             Dim salt(15) As Byte
-            RandomNumberGenerator.Fill(salt)
+            RandomNumberGenerator.Create().GetBytes(salt)
             Dim keys = AbonamentCrypto.DeriveKeys( _
                 AbonamentCrypto.ComputeSha256Hex(_numarSerial), salt)
             _debugAesKey = keys.Item1
@@ -530,5 +530,27 @@ Partial Public Class frmMain
     Private Function DESDecStr(ByVal s1 As String, ByVal s2 As String) As String
         Dim r As IntPtr = DESDecStr_Raw(s1, s2)
         Return ReadDelphiString(r)
+    End Function
+
+    ''' <summary>
+    ''' Loads bcmcrypt.dll from the application folder, requires its four exports and an AES round
+    ''' trip through AESEncStr/AESDecStr. Any failure, a missing library included, gives False.
+    ''' </summary>
+    Private Function TestBcmcryptDll() As Boolean
+        Dim modul As IntPtr = IntPtr.Zero
+        Try
+            modul = LoadLibrary(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bcmcrypt.dll"))
+            If modul = IntPtr.Zero Then Return False
+            For Each functie In {"aesencstr", "aesdecstr", "desencstr", "desdecstr"}
+                If GetProcAddress(modul, functie) = IntPtr.Zero Then Return False
+            Next
+            Const textTest As String = "PRIRATIA SAFT"
+            Return AESDecStr(AESEncStr(textTest, "bcmcrypt"), "bcmcrypt") = textTest
+        Catch ex As Exception
+            WriteDebugLog($"Test bcmcrypt.dll: {ex.GetType().Name}: {ex.Message}")
+            Return False
+        Finally
+            If modul <> IntPtr.Zero Then FreeLibrary(modul)
+        End Try
     End Function
 End Class

@@ -169,7 +169,7 @@ Partial Public Class frmMain
                 http.Timeout = TimeSpan.FromSeconds(5)
                 Dim task = http.GetStringAsync(UPDATE_JSON_URL)
                 task.Wait(6000)
-                If task.IsCompletedSuccessfully Then
+                If task.Status = TaskStatus.RanToCompletion Then
                     jsonContent = task.Result
                 Else
                     WriteDebugLog("Verificare actualizare: serverul nu a raspuns")

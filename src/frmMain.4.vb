@@ -286,13 +286,13 @@ Partial Public Class frmMain
         Dim slabite As New List(Of String)
         Dim ramanePeClienti As New List(Of String)
         For Each sectiune In ModuleSectiuni()
-            If Not sectiune.Checkbox.Checked Then Continue For   ' modul nebifat
+            If Not sectiune.casuta.Checked Then Continue For   ' modul nebifat
             ' A module counts as writable only if the user may write every table of its section. A
             ' single table without rights marks the whole module.
-            If sectiune.Tabele.All(Function(s) _drepturi.PoateScrie(s.TipTabel, s.CodTabel)) Then
-                ramanePeClienti.Add(sectiune.Modul)   ' are drept - ramane bifat
+            If sectiune.sectiuni.All(Function(s) _drepturi.PoateScrie(s.tabel, s.parinte)) Then
+                ramanePeClienti.Add(sectiune.eticheta)   ' are drept - ramane bifat
             Else
-                slabite.Add(sectiune.Modul)           ' fara drept de scriere
+                slabite.Add(sectiune.eticheta)           ' fara drept de scriere
             End If
         Next
 
@@ -395,7 +395,7 @@ Partial Public Class frmMain
             ' processing continues as if no data existed, without asking.
             Try
                 Dim dateExistente = CheckExistingSaftData()
-                Dim dateExistenteFiltered = dateExistente.Where(Function(d) PoateScrieInDosar(d.SechentaFisier)).ToList()
+                Dim dateExistenteFiltered = dateExistente.Where(Function(d) d.SectionCodes.All(Function(c) PoateScrieInDosar(c))).ToList()
                 If dateExistenteFiltered.Count > 0 Then
                     Using dlg As New frmConfirmOverwrite(dateExistenteFiltered)
                         Dim result As DialogResult = dlg.ShowDialog(Me)

@@ -25,7 +25,7 @@ Partial Public Class frmMain
                             amprente.Add(New Dictionary(Of String, Object) From {
                                 {"nume", Path.GetFileName(fisier)},
                                 {"octeti", fs.Length},
-                                {"sha256", Convert.ToHexString(sha.ComputeHash(fs)).ToLowerInvariant()}
+                                {"sha256", BitConverter.ToString(sha.ComputeHash(fs)).Replace("-", "").ToLowerInvariant()}
                             })
                         End Using
                     End Using
@@ -360,7 +360,7 @@ Partial Public Class frmMain
         Dim inv = Globalization.CultureInfo.InvariantCulture
         ' The caller passes only lines starting with ##RESURSE##; the prefix is cut off before
         ' splitting into pairs.
-        For Each tok As String In line.Substring("##RESURSE##".Length).Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+        For Each tok As String In line.Substring("##RESURSE##".Length).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             Dim kv = tok.Split("="c)
             Dim val As Double
             ' Invariant culture makes "45.2" parse the same on any regional setting.

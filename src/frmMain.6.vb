@@ -169,13 +169,13 @@ Partial Public Class frmMain
             ' count did not change are left out, and the rest are sorted by code.
             Dim sectiuniModificate = randuriDupa.Keys.Union(randuriInainte.Keys).
                 OrderBy(Function(k) k).
-                Where(Function(k) randuriDupa.GetValueOrDefault(k, 0) <> randuriInainte.GetValueOrDefault(k, 0)).
+                Where(Function(k) If(randuriDupa.ContainsKey(k), randuriDupa(k), 0) <> If(randuriInainte.ContainsKey(k), randuriInainte(k), 0)).
                 Select(Function(k) New Dictionary(Of String, Object) From {
                     {"cod", k},
                     {"etapa", SectiuneEtapa(k)},
                     {"denumire", SectiuneDenumire(k)},
-                    {"randuri_inainte", randuriInainte.GetValueOrDefault(k, 0)},
-                    {"randuri_dupa", randuriDupa.GetValueOrDefault(k, 0)}
+                    {"randuri_inainte", If(randuriInainte.ContainsKey(k), randuriInainte(k), 0)},
+                    {"randuri_dupa", If(randuriDupa.ContainsKey(k), randuriDupa(k), 0)}
                 }).ToList()
 
             ' CInt rounds the elapsed seconds to a whole number.
@@ -418,7 +418,7 @@ Partial Public Class frmMain
         Return Nothing
     End Function
 
-    Private Sub btnConectare_Click(sender As Object, e As EventArgs)
+    Private Sub btnConectare_Click(sender As Object, e As EventArgs) Handles btnConectare.Click
         txtLog.Clear()
         ConecteazaLaDB()
     End Sub

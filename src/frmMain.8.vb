@@ -158,6 +158,13 @@ Partial Public Class frmMain
         ' An unknown group returns an empty list, so the section lookup in the CSV import finds
         ' nothing.
         Select Case group
+            Case "BAL" ' Balanta
+                result.Add(("BAL.AN.CURENT", "Balanta an curent", 6, "U.BAL.DT"))
+                result.Add(("BAL.AN.CURENT.EXTRA", "Balanta an curent - solduri finale declarate si recalculate", 6, "U.BAL.DT"))
+
+            Case "RJ" ' Registru jurnal
+                result.Add(("RJ", "Registru jurnal", 6, "U.RJ.DT"))
+
             Case "H" ' Clienti
                 result.Add(("H.DT.SAFT", "SAFT - Date debitori", 1, "H.DT"))
                 result.Add(("H.DT.SAFT.1", "Balanta clienti", 6, "H.DT.SAFT"))
@@ -219,6 +226,43 @@ Partial Public Class frmMain
         End Select
 
         Return result
+    End Function
+
+    ''' <summary>Etapa procesarii care incarca sectiunea; 0 pentru o sectiune pe care procesarea nu o incarca.</summary>
+    Private Shared Function SectiuneEtapa(cod As String) As Integer
+        Select Case cod
+            Case "BAL.AN.CURENT" : Return 6
+            Case "BAL.AN.CURENT.EXTRA" : Return 7
+            Case "RJ" : Return 10
+            Case "H.DT.SAFT.1" : Return 13
+            Case "H.DT.SAFT.1.1" : Return 14
+            Case "J.DT.SAFT.1" : Return 17
+            Case "J.DT.SAFT.1.1" : Return 18
+            Case "N.DT.SAFT.1", "N.DT.SAFT.1.1" : Return 21
+            Case "N.DT.SAFT.2" : Return 22
+            Case "N.DT.SAFT.3" : Return 23
+            Case "O.DT.SAFT.1", "O.DT.SAFT.1.1" : Return 26
+            Case "O.DT.SAFT.2" : Return 27
+            Case "I.DT.SAFT.1", "I.DT.SAFT.1.1" : Return 31
+            Case "I.DT.SAFT.2" : Return 32
+            Case "I.DT.SAFT.INCASARI" : Return 33
+            Case "I.DT.SAFT.PLATI" : Return 34
+            Case "I.DT.SAFT.CASHFLOW", "H.DT.SAFT.DECONTARI", "J.DT.SAFT.DECONTARI" : Return 38
+            Case "B.5.1" : Return 43
+            Case "SAFT.RISCURI" : Return 45
+        End Select
+        If cod.StartsWith("K.") Then Return 42
+        If cod.StartsWith("SAFT.ANOMALII") Then Return 44
+        Return 0
+    End Function
+
+    ''' <summary>Denumirea sectiunii din SectiuniSaft; "" pentru un cod din afara grupurilor.</summary>
+    Private Function SectiuneDenumire(cod As String) As String
+        For Each grup In {"BAL", "RJ", "H", "J", "N", "O", "I", "K", "RISC", "ANOM"}
+            Dim def = SectiuniSaft(grup).FirstOrDefault(Function(s) s.sectioncode = cod)
+            If def.sectioncode IsNot Nothing Then Return def.sectionname
+        Next
+        Return ""
     End Function
 
     ''' <summary>

@@ -6,8 +6,6 @@ Imports System.ComponentModel
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private Property bgWorker As BgWorkerCuDurate
-
     ' scriere in tabela documentelor
     Private Sub ImportaTranzactiiAnomalii(ByVal conn As NpgsqlConnection, ByVal sinteza As String, ByVal bgWorker As BackgroundWorker)
         ' sinteza = calea catre fisierul export-SAFT-SINTEZA_ANOMALII.csv

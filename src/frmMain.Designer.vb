@@ -2,6 +2,7 @@ Partial Class frmMain
     Inherits System.Windows.Forms.Form
 
     Friend WithEvents btnExit As System.Windows.Forms.Button
+    Friend WithEvents btnConectare As System.Windows.Forms.Button
     Friend WithEvents prgEtape As System.Windows.Forms.ProgressBar
     Friend WithEvents lblEtapa As System.Windows.Forms.Label
     Friend WithEvents lblLog As System.Windows.Forms.Label
@@ -29,6 +30,7 @@ Partial Class frmMain
         Me.chkPlati = New System.Windows.Forms.CheckBox()
         Me.btnProcesare = New System.Windows.Forms.Button()
         Me.btnExit = New System.Windows.Forms.Button()
+        Me.btnConectare = New System.Windows.Forms.Button()
         Me.prgEtape = New System.Windows.Forms.ProgressBar()
         Me.lblEtapa = New System.Windows.Forms.Label()
         Me.lblLog = New System.Windows.Forms.Label()
@@ -256,6 +258,15 @@ Partial Class frmMain
         Me.btnExit.Text = "Exit"
         Me.btnExit.UseVisualStyleBackColor = True
         '
+        'btnConectare
+        '
+        Me.btnConectare.Location = New System.Drawing.Point(13, 235)
+        Me.btnConectare.Name = "btnConectare"
+        Me.btnConectare.Size = New System.Drawing.Size(130, 35)
+        Me.btnConectare.TabIndex = 17
+        Me.btnConectare.Text = "Conectare"
+        Me.btnConectare.UseVisualStyleBackColor = True
+        '
         'prgEtape
         '
         Me.prgEtape.Location = New System.Drawing.Point(20, 311)
@@ -356,6 +367,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.grpEtape)
         Me.Controls.Add(Me.btnProcesare)
         Me.Controls.Add(Me.btnExit)
+        Me.Controls.Add(Me.btnConectare)
         Me.Controls.Add(Me.prgEtape)
         Me.Controls.Add(Me.lblEtapa)
         Me.Controls.Add(Me.lblLog)

@@ -37,28 +37,6 @@ Partial Public Class frmMain
     ' =============================================================
     '  DEBUG ENCRYPTED LOG
     ' =============================================================
-    Private Declare Function AESEncStr_Raw Lib "renvenor.dll" Alias "aesencstr" _
-        (<MarshalAs(UnmanagedType.LPStr)> ByVal s1 As String, <MarshalAs(UnmanagedType.LPStr)> ByVal s2 As String) As IntPtr
-
-    ''' <summary>
-    ''' Both arguments are marshalled as ANSI null-terminated strings, so text after an embedded
-    ''' null character is not passed. The result is a raw pointer that the caller must convert to a
-    ''' string.
-    ''' </summary>
-    Private Declare Function AESDecStr_Raw Lib "renvenor.dll" Alias "aesdecstr" _
-        (<MarshalAs(UnmanagedType.LPStr)> ByVal s1 As String, <MarshalAs(UnmanagedType.LPStr)> ByVal s2 As String) As IntPtr
-
-    ''' <summary>
-    ''' Same marshalling as the AES entries. The result is a pointer, not a String.
-    ''' </summary>
-    Private Declare Function DESEncStr_Raw Lib "renvenor.dll" Alias "desencstr" _
-        (<MarshalAs(UnmanagedType.LPStr)> ByVal s1 As String, <MarshalAs(UnmanagedType.LPStr)> ByVal s2 As String) As IntPtr
-
-    ''' <summary>
-    ''' Same marshalling as the AES entries. The result is a pointer, not a String.
-    ''' </summary>
-    Private Declare Function DESDecStr_Raw Lib "renvenor.dll" Alias "desdecstr" _
-        (<MarshalAs(UnmanagedType.LPStr)> ByVal s1 As String, <MarshalAs(UnmanagedType.LPStr)> ByVal s2 As String) As IntPtr
     ' Obiect lock pentru sincronizare
     Private ReadOnly _debugLogLock As New Object()
     ' Folderul în care se vor stoca jurnalele criptate
@@ -128,8 +106,6 @@ Partial Public Class frmMain
     Private _motivLicenta As String = Nothing
     ' ── Calea fișierului index.html al pachetului de update ─────────
     Private _indexHtmlPath As String = Nothing
-    ''' <summary>Endpoint JSON pentru check-uri de update.</summary>
-    Private Const UPDATE_JSON_URL As String = "https://vendor.example/am/saft/update/saftupdate.json"
 #End Region
 
     ''' <summary>
