@@ -1,0 +1,108 @@
+Imports System.Reflection
+Imports Npgsql
+
+''' <summary>Test helpers: the stub database, reflection on frmMain and closing modal dialogs.</summary>
+Friend Module Ajutor
+
+    Friend ReadOnly RadacinaProiect As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+    Friend Const ConexiuneStub As String = "Host=127.0.0.1;Port=5432;Database=priratia;Username=priratia;Password=priratia"
+
+    ''' <summary>Reloads stubs/priratia_db.sql as the postgres superuser.</summary>
+    Friend Sub ReseteazaBaza()
+        NpgsqlConnection.ClearAllPools()
+        Dim psi As New ProcessStartInfo("runuser", "-u postgres -- psql -q -v ON_ERROR_STOP=1") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
+        Using p = Process.Start(psi)
+            p.StandardInput.Write(File.ReadAllText(Path.Combine(RadacinaProiect, "stubs", "priratia_db.sql")))
+            p.StandardInput.Close()
+            Dim erori = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException("psql: " & erori)
+        End Using
+        NpgsqlConnection.ClearAllPools()
+    End Sub
+
+    Friend Function Sql(text As String) As Object
+        Using conn As New NpgsqlConnection(ConexiuneStub)
+            conn.Open()
+            Using cmd As New NpgsqlCommand(text, conn)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Friend Function Invoca(obj As Object, nume As String, ParamArray args() As Object) As Object
+        Dim t = If(TypeOf obj Is Type, CType(obj, Type), obj.GetType())
+        Dim m = t.GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).
+            First(Function(x) x.Name = nume AndAlso x.GetParameters().Length = args.Length)
+        Try
+            Return m.Invoke(If(TypeOf obj Is Type, Nothing, obj), args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>A private field, or the property that stands for a WithEvents field.</summary>
+    Friend Function Camp(obj As Object, nume As String) As Object
+        Const flags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+        Dim c = obj.GetType().GetField(nume, flags)
+        Return If(c IsNot Nothing, c.GetValue(obj), obj.GetType().GetProperty(nume, flags).GetValue(obj))
+    End Function
+
+    Friend Sub SeteazaCamp(obj As Object, nume As String, valoare As Object)
+        obj.GetType().GetField(nume, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(obj, valoare)
+    End Sub
+
+    ''' <summary>
+    ''' While the next call runs, each form opened over the others that matches is handed to the
+    ''' action (which closes it), so a modal dialog never blocks a test.
+    ''' </summary>
+    Friend Function LaDialog(potrivire As Func(Of Form, Boolean), actiune As Action(Of Form)) As Timer
+        Dim tratate As New HashSet(Of Form)
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If f.Visible AndAlso Not tratate.Contains(f) AndAlso potrivire(f) Then
+                                       tratate.Add(f)
+                                       actiune(f)
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>Closes every message box that opens until the timer is stopped; returns their texts.</summary>
+    Friend Function InchideMesaje(texte As List(Of String)) As Timer
+        Return LaDialog(Function(f) f.GetType().Name.Contains("MessageBox"),
+                        Sub(f)
+                            texte.Add(String.Join(" ", f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                                Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) c.GetValue(f))) & " " & f.Text)
+                            f.Close()
+                        End Sub)
+    End Function
+
+    ''' <summary>Signs in through frmAutentificare, opened by the next call, with these credentials.</summary>
+    Friend Function Autentificare(utilizator As String, parola As String) As Timer
+        Return LaDialog(Function(f) TypeOf f Is evnovia.frmAutentificare,
+                        Sub(f)
+                            CType(Camp(f, "_txtUtilizator"), TextBox).Text = utilizator
+                            CType(Camp(f, "_txtParola"), TextBox).Text = parola
+                            CType(Camp(f, "_btnOk"), Button).PerformClick()
+                        End Sub)
+    End Function
+
+    ''' <summary>A main form behind the licence checks: connected as the given user, dossier selected.</summary>
+    Friend Function FormularConectat(utilizator As String, parola As String, Optional dosar As String = Nothing) As evnovia.frmMain
+        Dim f As New evnovia.frmMain()
+        Using Autentificare(utilizator, parola)
+            Invoca(f, "ConecteazaLaDB")
+        End Using
+        If dosar IsNot Nothing Then
+            Dim cmb = f.cmbCodDosar
+            cmb.SelectedItem = cmb.Items.Cast(Of Object)().First(Function(d) d.ToString().StartsWith(dosar & " "))
+        End If
+        Return f
+    End Function
+
+End Module
