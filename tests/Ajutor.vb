@@ -95,6 +95,10 @@ Friend Module Ajutor
     ''' <summary>A main form behind the licence checks: connected as the given user, dossier selected.</summary>
     Friend Function FormularConectat(utilizator As String, parola As String, Optional dosar As String = Nothing) As evnovia.frmMain
         Dim f As New evnovia.frmMain()
+        ' What frmMain_Load does after the licence and subscription checks.
+        Dim worker = CType(Camp(f, "bgWorker"), ComponentModel.BackgroundWorker)
+        worker.WorkerReportsProgress = True
+        worker.WorkerSupportsCancellation = True
         Using Autentificare(utilizator, parola)
             Invoca(f, "ConecteazaLaDB")
         End Using
@@ -103,6 +107,56 @@ Friend Module Ajutor
             cmb.SelectedItem = cmb.Items.Cast(Of Object)().First(Function(d) d.ToString().StartsWith(dosar & " "))
         End If
         Return f
+    End Function
+
+End Module
+
+''' <summary>Runs the processing job ("Procesare date") on a copy of tests/date and waits for its end.</summary>
+Friend Module Procesare
+
+    ''' <summary>A new folder holding the sample SAF-T files.</summary>
+    Friend Function FolderDate() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "evnovia_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(folder)
+        For Each f In Directory.GetFiles(Path.Combine(RadacinaProiect, "tests", "date"))
+            File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
+        Next
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Checks only the named modules, clicks "Procesare date" and pumps messages until
+    ''' RunWorkerCompleted has run. The overwrite dialog, if it opens, is handed to confirmare
+    ''' (default: Continua); message boxes are closed and returned.
+    ''' </summary>
+    Friend Function Proceseaza(f As evnovia.frmMain, folder As String, moduleBifate As String(), Optional excel As Boolean = False,
+                               Optional suprascriere As Boolean = True, Optional confirmare As Action(Of Form) = Nothing) As List(Of String)
+        f.txtFolder.Text = folder
+        f.txtCUI.Text = "RO100"
+        f.chkExcel.Checked = excel
+        f.chkSuprascriere.Checked = suprascriere
+        For Each c In f.grpEtape.Controls.OfType(Of CheckBox)()
+            c.Checked = moduleBifate.Contains(c.Name)
+        Next
+        Dim mesaje As New List(Of String)
+        Dim worker = CType(Camp(f, "bgWorker"), ComponentModel.BackgroundWorker)
+        Using t1 = InchideMesaje(mesaje),
+              t2 = LaDialog(Function(d) TypeOf d Is evnovia.frmConfirmOverwrite,
+                            If(confirmare, Sub(d As Form) d.DialogResult = DialogResult.OK))
+            Invoca(f, "btnProcesare_Click", f, EventArgs.Empty)
+            Dim limita = DateTime.Now.AddMinutes(5)
+            While (worker.IsBusy OrElse Not f.btnProcesare.Enabled) AndAlso DateTime.Now < limita
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+        End Using
+        Assert.True(f.lblEtapa.Text = "100% - Procesare completa!", f.txtLog.Text)
+        Return mesaje
+    End Function
+
+    ''' <summary>The id of a dossier section, for reading its tbl_&lt;id&gt;.</summary>
+    Friend Function Tabel(cod As String, Optional schema As String = "audit_a1") As String
+        Return $"{schema}.tbl_{Sql($"SELECT id FROM {schema}.structure WHERE sectioncode = '{cod}'")}"
     End Function
 
 End Module

@@ -1,0 +1,190 @@
+Imports System.ComponentModel
+Imports System.Globalization
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports Npgsql
+
+Partial Public Class frmMain
+    Inherits Form
+
+    ''' <summary>
+    ''' Procesarea: extragerea SAF-T, apoi, pentru fiecare an (cel mai vechi intai), calculul
+    ''' modulelor bifate in Python si incarcarea rezultatelor in sectiunile dosarului, apoi indexul
+    ''' rapoartelor. Fiecare etapa planificata se raporteaza o data, inainte de lucrul ei.
+    ''' </summary>
+    Private Sub bgWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles bgWorker.DoWork
+        Dim p = DirectCast(e.Argument, ProcessParams)
+        bgWorker.Durate = New DurateProcesare()
+        _faraExcel = Not p.ProcExcel
+        ExtractScripts()
+
+        bgWorker.ReportProgress(1, "Extragere date SAF-T")
+        ExtrageSaft(p.FolderPath, p.CUI, p.Suprascriere)
+        bgWorker.ReportProgress(2, "Verificare extragere")
+        VerificaExtragere(p.FolderPath, p.CUI)
+
+        Using conn As New NpgsqlConnection(_connectionString)
+            conn.Open()
+            For Each an In FoldereAni(p.FolderPath, p.CUI)
+                bgWorker.ReportProgress(0, $"==== Anul {an.Substring(an.Length - 4)} ====")
+                ProceseazaAn(conn, an, p)
+            Next
+        End Using
+
+        bgWorker.ReportProgress(47, "Index rapoarte")
+        _indexHtmlPath = Path.Combine(p.FolderPath, $"{p.CUI}_index_rapoarte.html")
+        PackageLogs(p.FolderPath, p.CUI)
+        ScrieDurateProcesare(p.FolderPath, p.CUI, p)
+    End Sub
+
+    Private Shared Function FoldereAni(folder As String, cui As String) As List(Of String)
+        Return Directory.GetDirectories(folder, cui & "_date_*").Where(Function(d) Regex.IsMatch(d, "_date_\d{4}$")).OrderBy(Function(d) d).ToList()
+    End Function
+
+    Private Sub ProceseazaAn(conn As NpgsqlConnection, an As String, p As ProcessParams)
+        If p.ProcBalante Then
+            bgWorker.ReportProgress(3, "Calcul balanta de verificare")
+            Calculeaza("balante_saft.py", $"""{an}""")
+            bgWorker.ReportProgress(4, "Verificare solduri finale declarate")
+            Dim diferente = NumaraNenule(Path.Combine(an, "export-SAFT-BALANTA_EXTRA.csv"), "DIFERENTA_SOLD_FINAL", "CONT")
+            bgWorker.ReportProgress(0, If(diferente = 0, "  [OK] Soldurile finale declarate corespund balantei recalculate",
+                                          $"  [!] {diferente} conturi au soldul final declarat diferit de cel recalculat"))
+            bgWorker.ReportProgress(5, "Pregatire sectiuni balanta")
+            Dim ok = Pregateste(conn, "BAL", p.SkipDbBalante)
+            bgWorker.ReportProgress(6, "Incarcare balanta")
+            If ok Then Incarca(conn, an, "BAL", "BAL.AN.CURENT", "BALANTA")
+            bgWorker.ReportProgress(7, "Incarcare verificare solduri")
+            If ok Then Incarca(conn, an, "BAL", "BAL.AN.CURENT.EXTRA", "BALANTA_EXTRA")
+        End If
+
+        If p.ProcRJ Then
+            bgWorker.ReportProgress(8, "Calcul registru jurnal")
+            Calculeaza("registru_jurnal_saft.py", $"""{an}""")
+            bgWorker.ReportProgress(9, "Verificare note contabile")
+            Dim neechilibrate = NumaraNenule(Path.Combine(an, "export-SAFT-RJ.csv"), "DIFERENTA_NOTA", "NR")
+            bgWorker.ReportProgress(0, If(neechilibrate = 0, "  [OK] Toate notele contabile sunt echilibrate",
+                                          $"  [!] {neechilibrate} note contabile nu sunt echilibrate (debit diferit de credit)"))
+            bgWorker.ReportProgress(10, "Incarcare registru jurnal")
+            If Pregateste(conn, "RJ", p.SkipDbRJ) Then Incarca(conn, an, "RJ", "RJ", "RJ")
+        End If
+    End Sub
+
+    ''' <summary>Ruleaza un script Python inclus in aplicatie; un esec se raporteaza cu EROARE.</summary>
+    Private Function Calculeaza(script As String, argumente As String) As Boolean
+        Dim cale = FindScript(script)
+        If cale IsNot Nothing AndAlso RunPythonScript(cale, argumente) Then Return True
+        bgWorker.ReportProgress(0, $"EROARE: scriptul {script} nu s-a executat cu succes")
+        Return False
+    End Function
+
+    ''' <summary>Sectiunile unui grup, create daca lipsesc; False daca grupul nu se incarca (SkipDb sau fara drept).</summary>
+    Private Function Pregateste(conn As NpgsqlConnection, grup As String, pastreazaDate As Boolean) As Boolean
+        If pastreazaDate Then
+            bgWorker.ReportProgress(0, $"  [OK] Datele existente in dosar se pastreaza - sectiunile {grup} nu se modifica")
+            Return False
+        End If
+        Return EnsureSaftSections(conn, grup, bgWorker)
+    End Function
+
+    ''' <summary>
+    ''' Incarca o sectiune din fisierul ei din folderul anului: export-SAFT-NUME.csv pentru un tabel
+    ''' (tip 6), raport-SAFT-NUME.txt ca RTF pentru o nota (tip 2).
+    ''' </summary>
+    Private Sub Incarca(conn As NpgsqlConnection, an As String, grup As String, cod As String, nume As String)
+        Dim def = SectiuniSaft(grup).First(Function(s) s.sectioncode = cod)
+        Try
+            If def.sectiontype = 2 Then
+                Dim text = File.ReadAllText(Path.Combine(an, $"raport-SAFT-{nume}.txt"))
+                Dim id As Object
+                Using cmd As New NpgsqlCommand($"SELECT id FROM {_schemaDosar}.structure WHERE sectioncode = @c", conn)
+                    cmd.Parameters.AddWithValue("c", cod)
+                    id = cmd.ExecuteScalar()
+                End Using
+                Using cmd As New NpgsqlCommand($"UPDATE {_schemaDosar}.tbl_{id} SET txt = @t WHERE id = 1", conn)
+                    cmd.Parameters.AddWithValue("t", TextToRtf(text))
+                    cmd.ExecuteNonQuery()
+                End Using
+                bgWorker.ReportProgress(0, $"[OK] {def.sectionname} ({cod}): nota actualizata")
+            Else
+                Dim csv = Path.Combine(an, $"export-SAFT-{nume}.csv")
+                If Not IncarcaCsvInSectiune(conn, csv, grup, cod, ColoaneNumerice(csv), bgWorker) AndAlso PoateScrieInDosar(cod, def.parent) Then
+                    bgWorker.ReportProgress(0, $"EROARE: sectiunea {cod} nu a fost incarcata complet")
+                End If
+            End If
+        Catch ex As Exception
+            bgWorker.ReportProgress(0, $"EROARE la incarcarea {cod}: {ex.Message}")
+        End Try
+    End Sub
+
+    ''' <summary>Coloanele CSV-ului ale caror valori nevide sunt toate numere, fara cele neaditive, cu majuscule.</summary>
+    Private Shared Function ColoaneNumerice(csv As String) As String()
+        Dim inregistrari = ReadCsvRecords(csv)
+        Dim antet = ParseCsvLine(inregistrari(0)).Select(Function(h) h.Trim()).ToArray()
+        Dim randuri = inregistrari.Skip(1).Select(Function(r) ParseCsvLine(r)).ToList()
+        Return Enumerable.Range(0, antet.Length).
+            Where(Function(i) Not ColoanaNeaditiva(antet(i)) AndAlso randuri.All(
+                Function(r) i >= r.Length OrElse r(i).Trim() = "" OrElse
+                            Double.TryParse(r(i), NumberStyles.Float, CultureInfo.InvariantCulture, Nothing))).
+            Select(Function(i) antet(i).ToUpperInvariant()).ToArray()
+    End Function
+
+    ''' <summary>Numarul de chei distincte (randul TOTAL exclus) cu o valoare diferita de 0 in coloana data.</summary>
+    Private Shared Function NumaraNenule(csv As String, coloana As String, cheie As String) As Integer
+        If Not File.Exists(csv) Then Return 0
+        Dim inregistrari = ReadCsvRecords(csv)
+        Dim antet = ParseCsvLine(inregistrari(0)).ToList()
+        Dim ic = antet.IndexOf(coloana), ik = antet.IndexOf(cheie)
+        Return inregistrari.Skip(1).Select(Function(r) ParseCsvLine(r)).
+            Where(Function(r) r(0) <> "TOTAL" AndAlso Val(r(ic)) <> 0).Select(Function(r) r(ik)).Distinct().Count()
+    End Function
+
+    ''' <summary>
+    ''' Etapa 1: atasamentele PDF in CUI_xml, apoi fiecare XML (in ordinea lunilor) in folderul lunii
+    ''' lui. Fara suprascriere, o luna extrasa deja se refoloseste.
+    ''' </summary>
+    Private Sub ExtrageSaft(folder As String, cui As String, suprascriere As Boolean)
+        Dim folderXml = Path.Combine(folder, cui & "_xml")
+        Calculeaza("extrage_saft.py", $"pdf ""{folder}"" ""{folderXml}""")
+        Dim fisiere = Directory.GetFiles(folder, "*.xml").
+            Concat(If(Directory.Exists(folderXml), Directory.GetFiles(folderXml, "*.xml"), New String() {})).
+            Select(Function(f) (cale:=f, luna:=GetMonthFromXml(f))).
+            OrderBy(Function(f) If(f.luna, "999999")).ThenBy(Function(f) f.cale).ToList()
+        Dim deExtras As New List(Of String)
+        For Each f In fisiere
+            If Not suprascriere AndAlso f.luna IsNot Nothing AndAlso
+               Directory.Exists(Path.Combine(folder, $"{cui}_date_{f.luna.Substring(0, 4)}", f.luna)) Then
+                bgWorker.ReportProgress(0, $"  [OK] {Path.GetFileName(f.cale)}: luna {f.luna} este extrasa deja - se refoloseste")
+            Else
+                deExtras.Add($"""{f.cale}""")
+            End If
+        Next
+        If deExtras.Count > 0 Then Calculeaza("extrage_saft.py", $"xml ""{folder}"" ""{cui}"" {String.Join(" ", deExtras)}")
+    End Sub
+
+    ''' <summary>Etapa 2: rezultatul extragerii pe fisiere, perioada fiecarei luni si impartirea fisierelor pe mai multe luni.</summary>
+    Private Sub VerificaExtragere(folder As String, cui As String)
+        Dim jurnal = Path.Combine(folder, $"{cui}_log_extragere.json")
+        If File.Exists(jurnal) Then
+            For Each intrare In ParseExtractionLogEntries(File.ReadAllText(jurnal))
+                Dim v = Function(k As String) If(intrare.ContainsKey(k), intrare(k), "")
+                If v("status") = "OK" Then
+                    bgWorker.ReportProgress(0, $"  [OK] {v("fisier_xml")}: {v("nr_tabele_scrise")} din {v("nr_tabele_asteptate")} tabele" &
+                                               If(v("tabele_lipsa") <> "", $" (lipsesc: {v("tabele_lipsa")})", ""))
+                Else
+                    bgWorker.ReportProgress(0, $"  EROARE {v("fisier_xml")}: {v("eroare")}")
+                End If
+            Next
+        End If
+        For Each an In FoldereAni(folder, cui)
+            For Each luna In Directory.GetDirectories(an).Where(Function(d) Regex.IsMatch(Path.GetFileName(d), "^\d{6}$")).OrderBy(Function(d) d).ToList()
+                Dim lunaDeclarata = GetLunaFromSelectionCriteria(luna)
+                If lunaDeclarata <> Path.GetFileName(luna).Substring(4) Then
+                    bgWorker.ReportProgress(0, $"  [!] {Path.GetFileName(luna)}: SelectionCriteria indica luna {If(lunaDeclarata, "-")}")
+                End If
+                Dim luni = GetArgLuniMultiPerioada(luna)
+                If luni <> "" Then Calculeaza("extrage_saft.py", $"split ""{luna}""{luni}")
+            Next
+        Next
+    End Sub
+
+End Class
