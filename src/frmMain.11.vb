@@ -67,6 +67,48 @@ Partial Public Class frmMain
             bgWorker.ReportProgress(10, "Incarcare registru jurnal")
             If Pregateste(conn, "RJ", p.SkipDbRJ) Then Incarca(conn, an, "RJ", "RJ", "RJ")
         End If
+
+        If p.ProcClienti Then ModulParteneri(conn, an, 11, "clienti", "H", p.SkipDbClienti)
+        If p.ProcFurnizori Then ModulParteneri(conn, an, 15, "furnizori", "J", p.SkipDbFurnizori)
+
+        If p.ProcPlati Then
+            bgWorker.ReportProgress(29, "Calcul plati si incasari")
+            Calculeaza("plati_saft.py", $"""{an}"" --parte plati")
+            bgWorker.ReportProgress(30, "Pregatire sectiuni plati si incasari")
+            Dim ok = Pregateste(conn, "I", p.SkipDbPlati)
+            bgWorker.ReportProgress(31, "Incarcare centralizator plati si incasari")
+            If ok Then Incarca(conn, an, "I", "I.DT.SAFT.1", "PLATI_CENTRALIZATOR") : Incarca(conn, an, "I", "I.DT.SAFT.1.1", "PLATI")
+            bgWorker.ReportProgress(32, "Incarcare detalii plati si incasari")
+            If ok Then Incarca(conn, an, "I", "I.DT.SAFT.2", "PLATI_DETALII")
+            bgWorker.ReportProgress(33, "Incarcare registru incasari")
+            If ok Then Incarca(conn, an, "I", "I.DT.SAFT.INCASARI", "PLATI_INCASARI")
+            bgWorker.ReportProgress(34, "Incarcare registru plati")
+            If ok Then Incarca(conn, an, "I", "I.DT.SAFT.PLATI", "PLATI_PLATI")
+            bgWorker.ReportProgress(35, "Calcul cashflow")
+            Calculeaza("plati_saft.py", $"""{an}"" --parte cashflow")
+            bgWorker.ReportProgress(36, "Calcul decontari clienti")
+            Calculeaza("plati_saft.py", $"""{an}"" --parte decontari_clienti")
+            bgWorker.ReportProgress(37, "Calcul decontari furnizori")
+            Calculeaza("plati_saft.py", $"""{an}"" --parte decontari_furnizori")
+            bgWorker.ReportProgress(38, "Incarcare cashflow si decontari")
+            If ok Then
+                Incarca(conn, an, "I", "I.DT.SAFT.CASHFLOW", "CASHFLOW")
+                Incarca(conn, an, "H", "H.DT.SAFT.DECONTARI", "DECONTARI_CLIENTI")
+                Incarca(conn, an, "J", "J.DT.SAFT.DECONTARI", "DECONTARI_FURNIZORI")
+            End If
+        End If
+    End Sub
+
+    ''' <summary>Etapele clientilor (11-14) sau furnizorilor (15-18): balanta, sectiunile grupului, tabelul si nota.</summary>
+    Private Sub ModulParteneri(conn As NpgsqlConnection, an As String, etapa As Integer, tip As String, grup As String, pastreazaDate As Boolean)
+        bgWorker.ReportProgress(etapa, $"Calcul balanta {tip}")
+        Calculeaza("parteneri_saft.py", $"""{an}"" --tip {tip}")
+        bgWorker.ReportProgress(etapa + 1, $"Pregatire sectiuni {tip}")
+        Dim ok = Pregateste(conn, grup, pastreazaDate)
+        bgWorker.ReportProgress(etapa + 2, $"Incarcare balanta {tip}")
+        If ok Then Incarca(conn, an, grup, $"{grup}.DT.SAFT.1", tip.ToUpperInvariant())
+        bgWorker.ReportProgress(etapa + 3, $"Incarcare raport de analiza {tip}")
+        If ok Then Incarca(conn, an, grup, $"{grup}.DT.SAFT.1.1", tip.ToUpperInvariant())
     End Sub
 
     ''' <summary>Ruleaza un script Python inclus in aplicatie; un esec se raporteaza cu EROARE.</summary>

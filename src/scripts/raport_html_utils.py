@@ -26,10 +26,11 @@ def scrie_csv(cale, coloane, randuri, total=()):
 
 
 def tabel_text(coloane, randuri):
-    """Tabel ASCII: coloanele aliniate la stanga, separate prin trei spatii."""
+    """Tabel ASCII: coloanele aliniate la dreapta (TextToRtf imparte randurile la capatul fiecarui antet),
+    separate prin trei spatii."""
     celule = [[fmt(v) for v in r] for r in randuri]
     lat = [max([len(c)] + [len(r[i]) for r in celule]) for i, c in enumerate(coloane)]
-    linie = lambda r: "   ".join(v.ljust(lat[i]) for i, v in enumerate(r)).rstrip()
+    linie = lambda r: "   ".join(v.rjust(lat[i]) for i, v in enumerate(r))
     return "\n".join([linie(coloane), "-" * max(10, sum(lat) + 3 * (len(lat) - 1))] + [linie(r) for r in celule])
 
 
