@@ -71,6 +71,35 @@ Partial Public Class frmMain
         If p.ProcClienti Then ModulParteneri(conn, an, 11, "clienti", "H", p.SkipDbClienti)
         If p.ProcFurnizori Then ModulParteneri(conn, an, 15, "furnizori", "J", p.SkipDbFurnizori)
 
+        If p.ProcVanzari Then
+            bgWorker.ReportProgress(19, "Calcul jurnal de vanzari")
+            Calculeaza("genereaza_jurnal_vanzari.py", $"""{an}""")
+            bgWorker.ReportProgress(20, "Pregatire sectiuni vanzari")
+            Dim ok = Pregateste(conn, "N", p.SkipDbVanzari)
+            bgWorker.ReportProgress(21, "Incarcare centralizator vanzari")
+            If ok Then Incarca(conn, an, "N", "N.DT.SAFT.1", "VANZARI_CENTRALIZATOR") : Incarca(conn, an, "N", "N.DT.SAFT.1.1", "VANZARI")
+            bgWorker.ReportProgress(22, "Incarcare facturi vanzare")
+            If ok Then Incarca(conn, an, "N", "N.DT.SAFT.2", "VANZARI_FACTURI")
+            bgWorker.ReportProgress(23, "Incarcare taxare inversa")
+            If ok Then
+                Incarca(conn, an, "N", "N.DT.SAFT.3", "VANZARI_TAXARE_INVERSA")
+                AplicaComenziDosar(conn, "N", "Vanzari", bgWorker)
+            End If
+        End If
+
+        If p.ProcAchizitii Then
+            bgWorker.ReportProgress(24, "Calcul jurnal de cumparari")
+            Calculeaza("genereaza_jurnal_achizitii.py", $"""{an}""")
+            bgWorker.ReportProgress(25, "Pregatire sectiuni cumparari")
+            Dim ok = Pregateste(conn, "O", p.SkipDbAchizitii)
+            bgWorker.ReportProgress(26, "Incarcare centralizator cumparari")
+            If ok Then Incarca(conn, an, "O", "O.DT.SAFT.1", "ACHIZITII_CENTRALIZATOR") : Incarca(conn, an, "O", "O.DT.SAFT.1.1", "ACHIZITII")
+            bgWorker.ReportProgress(27, "Incarcare facturi achizitie")
+            If ok Then Incarca(conn, an, "O", "O.DT.SAFT.2", "ACHIZITII_FACTURI")
+            bgWorker.ReportProgress(28, "Comenzile din dosar pentru cumparari")
+            If ok Then AplicaComenziDosar(conn, "O", "Cumparari", bgWorker)
+        End If
+
         If p.ProcPlati Then
             bgWorker.ReportProgress(29, "Calcul plati si incasari")
             Calculeaza("plati_saft.py", $"""{an}"" --parte plati")

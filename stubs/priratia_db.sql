@@ -39,7 +39,7 @@ INSERT INTO public.files VALUES
     ('MODEL', '[DOSAR MODEL] Sablon dosar de audit', NULL);
 
 -- One dossier schema: structure, privileges, operationlog and the template sections.
-CREATE FUNCTION pg_temp.dosar(schema text) RETURNS void LANGUAGE plpgsql AS $f$
+CREATE FUNCTION pg_temp.dosar(schema text, cu_jurnale boolean) RETURNS void LANGUAGE plpgsql AS $f$
 BEGIN
     EXECUTE format('CREATE SCHEMA %I', schema);
     EXECUTE format('CREATE TABLE %I.structure (id serial PRIMARY KEY, sectioncode text, sectionname text,
@@ -68,9 +68,21 @@ BEGIN
         "Nr" integer, "Indicator" text, "An_curent" numeric(18,2))', schema);
     EXECUTE format($s$INSERT INTO %I.tbl_11 ("Nr", "Indicator") VALUES
         (10, 'Active totale'), (20, 'Cifra de afaceri'), (30, 'Profit inainte de impozitare')$s$, schema);
+    -- The sales and purchase journal sheets into which the dossier commands copy the SAF-T invoices.
+    IF cu_jurnale THEN
+        EXECUTE format($s$INSERT INTO %I.structure (id, sectioncode, sectionname, sectiontype, parent, createdby, display) VALUES
+            (12, 'N.JV', 'Jurnal de vanzari', 6, 7, 'Administrator', 1),
+            (13, 'O.JC', 'Jurnal de cumparari', 6, 8, 'Administrator', 1)$s$, schema);
+        EXECUTE format('SELECT setval(%L, 13)', schema || '.structure_id_seq');
+        EXECUTE format('CREATE TABLE %I.tbl_12 (id serial PRIMARY KEY, "RefName" integer, specialdata bigint DEFAULT 0, "DATA" date,
+            "NR" text, "CLIENT" text, "CUI" text, "BAZA" numeric(18,2), "TVA" numeric(18,2), "TOTAL" numeric(18,2))', schema);
+        EXECUTE format('CREATE TABLE %I.tbl_13 (id serial PRIMARY KEY, "RefName" integer, specialdata bigint DEFAULT 0, "DATA" date,
+            "NR" text, "FURNIZOR" text, "CUI" text, "BAZA" numeric(18,2), "TVA" numeric(18,2), "TOTAL" numeric(18,2))', schema);
+    END IF;
 END $f$;
 
-DO $$ BEGIN PERFORM pg_temp.dosar('audit_a1'); PERFORM pg_temp.dosar('audit_b2'); END $$;
+-- B2 has no journal sheets, so its dossier commands skip the take-over.
+DO $$ BEGIN PERFORM pg_temp.dosar('audit_a1', true); PERFORM pg_temp.dosar('audit_b2', false); END $$;
 
 -- The auditor may write the balances, the journal, customers and suppliers of A1, nothing else.
 INSERT INTO audit_a1.privileges (userid, sectionid, "full") VALUES (3, 1, true), (3, 3, true), (3, 5, true), (3, 6, true);
