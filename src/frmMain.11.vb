@@ -126,6 +126,22 @@ Partial Public Class frmMain
                 Incarca(conn, an, "J", "J.DT.SAFT.DECONTARI", "DECONTARI_FURNIZORI")
             End If
         End If
+
+        If p.ProcTaxe Then
+            bgWorker.ReportProgress(39, "Calcul situatie TVA")
+            Calculeaza("taxe_saft.py", $"""{an}"" --parte situatie")
+            bgWorker.ReportProgress(40, "Calcul declaratii TVA simulate")
+            Calculeaza("taxe_saft.py", $"""{an}"" --parte declaratii")
+            bgWorker.ReportProgress(41, "Verificari TVA")
+            Calculeaza("taxe_saft.py", $"""{an}"" --parte verificari")
+            bgWorker.ReportProgress(42, "Incarcare TVA")
+            If Pregateste(conn, "K", p.SkipDbTaxe) Then
+                ' K.DT.SAFT.X se incarca din export-SAFT-TVA_X (punctele devin "_"), nota K.DT.SAFT.1.1 din raport-SAFT-TVA.
+                For Each s In SectiuniSaft("K").Where(Function(x) x.sectiontype <> 1)
+                    Incarca(conn, an, "K", s.sectioncode, If(s.sectiontype = 2, "TVA", "TVA_" & s.sectioncode.Substring("K.DT.SAFT.".Length).Replace(".", "_")))
+                Next
+            End If
+        End If
     End Sub
 
     ''' <summary>Etapele clientilor (11-14) sau furnizorilor (15-18): balanta, sectiunile grupului, tabelul si nota.</summary>
