@@ -142,6 +142,55 @@ Partial Public Class frmMain
                 Next
             End If
         End If
+
+        bgWorker.ReportProgress(43, "Analiza de materialitate")
+        If Calculeaza("analiza_saft.py", $"""{an}""") Then ActualizeazaB51(conn, an, p)
+
+        bgWorker.ReportProgress(44, "Anomalii")
+        Calculeaza("anomalii_saft.py", $"""{an}""")
+        If EnsureSaftSections(conn, "ANOM", bgWorker) Then
+            Incarca(conn, an, "ANOM", "SAFT.ANOMALII", "SINTEZA_ANOMALII")
+            ImportaTranzactiiAnomalii(conn, Path.Combine(an, "export-SAFT-SINTEZA_ANOMALII.csv"), bgWorker)
+        End If
+
+        bgWorker.ReportProgress(45, "Riscuri")
+        Dim riscuri = EnsureSaftSections(conn, "RISC", bgWorker)
+        Dim prag = GetThreshold(conn, "SAFT.RISCURI")
+        If Calculeaza("riscuri_saft.py", $"""{an}"" --prag {prag.ToString(CultureInfo.InvariantCulture)}") AndAlso riscuri Then
+            Incarca(conn, an, "RISC", "SAFT.RISCURI", "RISCURI")
+        End If
+
+        If p.ProcExcel Then
+            bgWorker.ReportProgress(46, "Fisiere Excel")
+            Calculeaza("genereaza_excel.py", $"""{an}"" --cui ""{p.CUI}""")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Etapa 43: indicatorii de materialitate in coloana An_curent a randurilor Nr 10, 20, 30 ale
+    ''' foii B.5.1, doar cu suprascrierea aprobata si cu drept de scriere pe B.5.1.
+    ''' </summary>
+    Private Sub ActualizeazaB51(conn As NpgsqlConnection, an As String, p As ProcessParams)
+        If Not p.SuprascrieB51 OrElse Not PoateScrieInDosar("B.5.1") Then
+            bgWorker.ReportProgress(0, "  [OK] Foaia B.5.1 nu se modifica - valorile calculate sunt in raportul de materialitate")
+            Return
+        End If
+        Try
+            Dim id As Object
+            Using cmd As New NpgsqlCommand($"SELECT id FROM {_schemaDosar}.structure WHERE sectioncode = 'B.5.1'", conn)
+                id = cmd.ExecuteScalar()
+            End Using
+            For Each rand In ReadCsvRecords(Path.Combine(an, "export-SAFT-MATERIALITATE.csv")).Skip(1).Select(Function(r) ParseCsvLine(r))
+                Using cmd As New NpgsqlCommand($"UPDATE {_schemaDosar}.tbl_{id} SET ""An_curent"" = @v WHERE ""Nr"" = @nr", conn)
+                    cmd.Parameters.AddWithValue("v", Decimal.Parse(rand(2), CultureInfo.InvariantCulture))
+                    cmd.Parameters.AddWithValue("nr", Integer.Parse(rand(0)))
+                    cmd.ExecuteNonQuery()
+                End Using
+                bgWorker.ReportProgress(0, $"  [OK] B.5.1 linia {rand(0)} ({rand(1)}): {rand(2)}")
+            Next
+        Catch ex As Exception
+            bgWorker.ReportProgress(0, $"EROARE la completarea foii B.5.1: {ex.Message}")
+        End Try
     End Sub
 
     ''' <summary>Etapele clientilor (11-14) sau furnizorilor (15-18): balanta, sectiunile grupului, tabelul si nota.</summary>
