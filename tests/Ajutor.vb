@@ -104,7 +104,8 @@ Friend Module Ajutor
         End Using
         If dosar IsNot Nothing Then
             Dim cmb = f.cmbCodDosar
-            cmb.SelectedItem = cmb.Items.Cast(Of Object)().First(Function(d) d.ToString().StartsWith(dosar & " "))
+            cmb.SelectedItem = cmb.Items.Cast(Of Object)().FirstOrDefault(Function(d) d.ToString().StartsWith(dosar & " "))
+            Assert.True(cmb.SelectedItem IsNot Nothing, f.txtLog.Text)
         End If
         Return f
     End Function
