@@ -1,7 +1,7 @@
 -- Stand-in for the host program's PostgreSQL database (PRIRATIA Audit Manager), which no package
 -- serves: the roles, the accounts and dossiers in public, and two audit dossiers (schemas
 -- audit_<code>) holding only the template sections that evnovia reads and writes.
--- Load it as a superuser: runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 -f stubs/priratia_db.sql
+-- Load it as a superuser: runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 < stubs/priratia_db.sql
 -- It drops and recreates the database "priratia", so it also resets the sample data.
 
 SET client_min_messages = warning;
