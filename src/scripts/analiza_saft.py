@@ -6,18 +6,15 @@ net al conturilor 70x; 30 Profit inainte de impozitare: rulajul net al clasei 7 
 import os
 import sys
 
-from parteneri_saft import num, tabel, tabel_luna
+from parteneri_saft import num, rulaje, tabel_luna
 from raport_html_utils import scrie_csv, scrie_raport
 
 if __name__ == "__main__":
     an = sys.argv[1]
-    sold, rulaj = {}, {}
-    for c in tabel_luna(an, "Conturi"):
-        sold[c["CONT"]] = num(c["SID"]) - num(c["SIC"])
-    for n in tabel(an, "Note"):
-        d, c = rulaj.get(n["CONT"], (0.0, 0.0))
-        rulaj[n["CONT"]] = (d + num(n["DEBIT"]), c + num(n["CREDIT"]))
-        sold[n["CONT"]] = sold.get(n["CONT"], 0.0) + num(n["DEBIT"]) - num(n["CREDIT"])
+    sold = {c["CONT"]: num(c["SID"]) - num(c["SIC"]) for c in tabel_luna(an, "Conturi")}
+    rulaj = rulaje(an)
+    for cont, (d, c) in rulaj.items():
+        sold[cont] = sold.get(cont, 0.0) + d - c
     active = sum((s for cont, s in sold.items() if cont[:1] in "2345" and s > 0), 0.0)
     cifra = sum((c - d for cont, (d, c) in rulaj.items() if cont.startswith("70")), 0.0)
     venituri = sum((c - d for cont, (d, c) in rulaj.items() if cont.startswith("7")), 0.0)

@@ -7,7 +7,7 @@ import glob
 import os
 import sys
 
-from parteneri_saft import num, tabel, tabel_luna
+from parteneri_saft import num, rulaje, tabel, tabel_luna
 from raport_html_utils import scrie_csv
 
 
@@ -25,8 +25,8 @@ def solduri_declarate(an):
     initial = {r["CONT"]: num(r["SID"]) - num(r["SIC"]) for r in tabel_luna(an, "Conturi")}
     declarat = {r["CONT"]: (r["DENUMIRE"], num(r["SFD"]) - num(r["SFC"])) for r in tabel_luna(an, "Conturi", ultima=True)}
     sold = dict(initial)
-    for n in tabel(an, "Note"):
-        sold[n["CONT"]] = sold.get(n["CONT"], 0.0) + num(n["DEBIT"]) - num(n["CREDIT"])
+    for cont, (d, c) in rulaje(an).items():
+        sold[cont] = sold.get(cont, 0.0) + d - c
     rez = [[cont, den, round(d, 2), round(sold.get(cont, 0.0), 2), round(d - sold.get(cont, 0.0), 2)]
            for cont, (den, d) in sorted(declarat.items()) if abs(d - sold.get(cont, 0.0)) >= 0.005]
     return (["CONT", "DENUMIRE", "SOLD_FINAL_NET_DECLARAT", "SOLD_FINAL_NET_RECALCULAT", "DIFERENTA_SOLD_FINAL"],

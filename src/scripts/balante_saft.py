@@ -6,17 +6,14 @@ soldurile finale declarate din Conturi-ul ultimei luni care il are.
 import os
 import sys
 
-from parteneri_saft import num, sold_net, tabel, tabel_luna
+from parteneri_saft import num, rulaje as rulaje_an, sold_net, tabel_luna
 from raport_html_utils import scrie_csv
 
 
 def balanta(an):
     initial = {r["CONT"]: r for r in tabel_luna(an, "Conturi")}
     declarat = {r["CONT"]: r for r in tabel_luna(an, "Conturi", ultima=True)}
-    rulaje = {}
-    for n in tabel(an, "Note"):
-        d, c = rulaje.get(n["CONT"], (0.0, 0.0))
-        rulaje[n["CONT"]] = (d + num(n["DEBIT"]), c + num(n["CREDIT"]))
+    rulaje = rulaje_an(an)
     bal, extra = [], []
     for cont in sorted(set(initial) | set(declarat) | set(rulaje)):
         i = initial.get(cont, {})

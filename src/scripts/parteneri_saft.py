@@ -41,6 +41,15 @@ def num(v):
         return 0.0
 
 
+def rulaje(an):
+    """CONT -> (rulaj debitor, rulaj creditor) din notele contabile ale anului."""
+    rez = {}
+    for n in tabel(an, "Note"):
+        d, c = rez.get(n["CONT"], (0.0, 0.0))
+        rez[n["CONT"]] = (d + num(n["DEBIT"]), c + num(n["CREDIT"]))
+    return rez
+
+
 def parteneri(an, tip):
     """ID -> randul partenerului (Clienti sau Furnizori), din toate lunile."""
     return {r["ID"]: r for r in tabel(an, tip)}
