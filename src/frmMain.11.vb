@@ -243,7 +243,7 @@ Partial Public Class frmMain
                 bgWorker.ReportProgress(0, $"[OK] {def.sectionname} ({cod}): nota actualizata")
             Else
                 Dim csv = Path.Combine(an, $"export-SAFT-{nume}.csv")
-                If Not IncarcaCsvInSectiune(conn, csv, grup, cod, ColoaneNumerice(csv), bgWorker) AndAlso PoateScrieInDosar(cod, def.parent) Then
+                If Not IncarcaCsvInSectiune(conn, csv, grup, cod, ColoaneSume, bgWorker) AndAlso PoateScrieInDosar(cod, def.parent) Then
                     bgWorker.ReportProgress(0, $"EROARE: sectiunea {cod} nu a fost incarcata complet")
                 End If
             End If
@@ -252,17 +252,16 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    ''' <summary>Coloanele CSV-ului ale caror valori nevide sunt toate numere, fara cele neaditive, cu majuscule.</summary>
-    Private Shared Function ColoaneNumerice(csv As String) As String()
-        Dim inregistrari = ReadCsvRecords(csv)
-        Dim antet = ParseCsvLine(inregistrari(0)).Select(Function(h) h.Trim()).ToArray()
-        Dim randuri = inregistrari.Skip(1).Select(Function(r) ParseCsvLine(r)).ToList()
-        Return Enumerable.Range(0, antet.Length).
-            Where(Function(i) Not ColoanaNeaditiva(antet(i)) AndAlso randuri.All(
-                Function(r) i >= r.Length OrElse r(i).Trim() = "" OrElse
-                            Double.TryParse(r(i), NumberStyles.Float, CultureInfo.InvariantCulture, Nothing))).
-            Select(Function(i) antet(i).ToUpperInvariant()).ToArray()
-    End Function
+    ''' <summary>
+    ''' Coloanele de sume, numeric in dosar: sumele din ImportaTranzactiiAnomalii si celelalte sume
+    ''' scrise de scripturi. Orice alta coloana (cont, numar, cod, CUI, luna) este text.
+    ''' </summary>
+    Private Shared ReadOnly ColoaneSume As String() = {
+        "SUMA", "SUMA_VALUTA", "DIFERENTA_NOTA", "SID", "SIC", "SFD", "SFC", "RULAJ_DEBIT", "RULAJ_CREDIT",
+        "SOLD_FINAL_NET_DECLARAT", "SOLD_FINAL_NET_RECALCULAT", "DIFERENTA_SOLD_FINAL", "VALOARE", "VALOARE_CHEIE",
+        "BAZA", "TVA", "TVA_AUTOLICHIDAT", "TOTAL_CU_TVA_FACTURAT", "DEBIT", "CREDIT", "TOTAL", "TOTAL_FACTURA",
+        "REST", "SOLD", "SOLD_INITIAL", "SOLD_FINAL", "INTRARI", "IESIRI", "INCASARI", "PLATI", "NET", "DIFERENTA",
+        "PRAG", "VALOARE_FACTURI", "VALOARE_CONTABILA", "TVA_NEEXIGIBIL"}
 
     ''' <summary>Numarul de chei distincte (randul TOTAL exclus) cu o valoare diferita de 0 in coloana data.</summary>
     Private Shared Function NumaraNenule(csv As String, coloana As String, cheie As String) As Integer

@@ -20,8 +20,8 @@ Public Class AnalizeTests
 
         Assert.Equal("15302.00|3900.00|2100.00", B51())
         Dim sinteza = Tabel("SAFT.ANOMALII")
-        Assert.Equal("001|002|003|004", Sql($"SELECT string_agg(lpad(""COD""::int::text, 3, '0'), '|' ORDER BY ""COD"") FROM {sinteza}"))
-        Assert.Equal(100D, CDec(Sql($"SELECT ""VALOARE"" FROM {sinteza} WHERE ""COD"" = 2")))
+        Assert.Equal("001|002|003|004", Sql($"SELECT string_agg(""COD"", '|' ORDER BY ""COD"") FROM {sinteza}"))
+        Assert.Equal(100D, CDec(Sql($"SELECT ""VALOARE"" FROM {sinteza} WHERE ""COD"" = '002'")))
         Assert.Equal("T4", Sql($"SELECT DISTINCT ""NR"" FROM {Tabel("SAFT.ANOMALII.001")}"))
         Assert.Equal("A999", Sql($"SELECT ""DOCUMENT"" FROM {Tabel("SAFT.ANOMALII.004")}"))
         Assert.Equal(2L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("SAFT.ANOMALII.003")}")))
@@ -53,9 +53,29 @@ Public Class AnalizeTests
         Dim mesaje = Proceseaza(f, folder, {"chkRJ"})
         Assert.Contains(mesaje, Function(m) m.Contains("Foaia de lucru B.5.1"))
         Assert.Equal("123.00|3900.00|2100.00", B51())
-        Assert.Equal("001|002|003", Sql($"SELECT string_agg(lpad(""COD""::int::text, 3, '0'), '|' ORDER BY ""COD"") FROM {Tabel("SAFT.ANOMALII")}"))
+        Assert.Equal("001|002|003", Sql($"SELECT string_agg(""COD"", '|' ORDER BY ""COD"") FROM {Tabel("SAFT.ANOMALII")}"))
         Assert.StartsWith("Anomalia nu mai apare", CStr(Sql($"SELECT ""INFORMATIE"" FROM {Tabel("SAFT.ANOMALII.004")}")))
         Assert.Empty(Directory.GetFiles(folder, "*.xlsx", SearchOption.AllDirectories))
+    End Sub
+
+    <Fact>
+    Public Sub OAnomalieAparutaDupaOSintezaFaraRanduriSeIncarcaCuCodulScris()
+        Dim folder = FolderDate()
+        File.Delete(Path.Combine(folder, "D406_RO100_202502.xml"))
+        File.Delete(Path.Combine(folder, "D406_RO100_202503.pdf"))
+        Dim ianuarie = Path.Combine(folder, "D406_RO100_202501.xml")
+        Dim original = File.ReadAllText(ianuarie)
+        ' Note T4 balanced at 90 (and account 628 declared so): January alone then has no anomaly.
+        File.WriteAllText(ianuarie, original.Replace("<Amount>100.00</Amount></DebitAmount>", "<Amount>90.00</Amount></DebitAmount>").
+                                             Replace("<ClosingDebitBalance>100.00<", "<ClosingDebitBalance>90.00<"))
+        Dim f = FormularConectat("admin", "admin123", "A1")
+        Proceseaza(f, folder, {"chkRJ"})
+        Assert.Equal(0L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("SAFT.ANOMALII")}")))
+
+        File.WriteAllText(ianuarie, original)
+        Proceseaza(f, folder, {"chkRJ"})
+        Assert.Equal("001|Note contabile neechilibrate (debit diferit de credit)",
+                     Sql($"SELECT concat_ws('|', ""COD"", ""ANOMALIE"") FROM {Tabel("SAFT.ANOMALII")}"))
     End Sub
 
 End Class

@@ -19,7 +19,7 @@ Public Class ParteneriPlatiTests
         Assert.Equal("9905.00", Sql($"SELECT ""SOLD_FINAL"" FROM {Tabel("I.DT.SAFT.CASHFLOW")} WHERE ""LUNA"" = '202503' AND ""CONT"" = '5121'").ToString())
         ' F001 was paid in full; F003 has no payment and keeps its whole total as REST.
         Dim decontari = Tabel("H.DT.SAFT.DECONTARI")
-        Assert.Equal("1190.00|10.00|0.00", Sql($"SELECT concat_ws('|', ""SUMA"", ""ZILE"", ""REST"") FROM {decontari} WHERE ""NR_FACTURA"" = 'F001'"))
+        Assert.Equal("1190.00|10|0.00", Sql($"SELECT concat_ws('|', ""SUMA"", ""ZILE"", ""REST"") FROM {decontari} WHERE ""NR_FACTURA"" = 'F001'"))
         Assert.Equal("0.00|595.00", Sql($"SELECT concat_ws('|', ""SUMA"", ""REST"") FROM {decontari} WHERE ""NR_FACTURA"" = 'F003'"))
         Assert.Equal(2L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("J.DT.SAFT.DECONTARI")}")))
     End Sub

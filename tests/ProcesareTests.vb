@@ -27,6 +27,8 @@ Public Class ProcesareTests
         Dim rj = Tabel("RJ")
         Assert.Equal(32L, CLng(Sql($"SELECT COUNT(*) FROM {rj}")))
         Assert.Equal(10D, CDec(Sql($"SELECT DISTINCT ""DIFERENTA_NOTA"" FROM {rj} WHERE ""NR"" = 'T4'")))
+        ' Accounts are text, as SAF-T writes them, not amounts.
+        Assert.Equal("4111", Sql($"SELECT DISTINCT ""CONT"" FROM {rj} WHERE ""NR"" = 'T1' AND ""DEBIT"" > 0"))
 
         Assert.True(File.Exists(Path.Combine(folder, "RO100_durate_procesare.csv")))
         Assert.True(File.Exists(Path.Combine(folder, "RO100_informatii_procesare.html")))

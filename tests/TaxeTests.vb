@@ -10,7 +10,7 @@ Public Class TaxeTests
         Proceseaza(f, FolderDate(), {"chkTaxe"})
 
         Dim situatie = Tabel("K.DT.SAFT.1")
-        Assert.Equal("1300.00|250.00|2.00", Sql($"SELECT concat_ws('|', ""BAZA"", ""TVA"", ""NR_DOCUMENTE"") FROM {situatie} WHERE ""TIP"" = 'COLECTAT' AND ""COD_TVA"" = 'S19'"))
+        Assert.Equal("1300.00|250.00|2", Sql($"SELECT concat_ws('|', ""BAZA"", ""TVA"", ""NR_DOCUMENTE"") FROM {situatie} WHERE ""TIP"" = 'COLECTAT' AND ""COD_TVA"" = 'S19'"))
         Assert.Equal("700.00|133.00", Sql($"SELECT concat_ws('|', ""BAZA"", ""TVA"") FROM {situatie} WHERE ""TIP"" = 'DEDUCTIBIL' AND ""COD_TVA"" = 'S19'"))
         Assert.Equal(8L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("K.DT.SAFT.2")}")))
         Assert.Equal(136D, CDec(Sql($"SELECT ""TVA"" FROM {Tabel("K.DT.SAFT.D300")} WHERE ""DENUMIRE"" = 'TVA de plata'")))

@@ -14,7 +14,7 @@ Public Class VanzariAchizitiiTests
         Dim f = FormularConectat("admin", "admin123", "A1")
         Proceseaza(f, folder, Module_)
 
-        Assert.Equal("2.00|2500.00|95.00", Sql($"SELECT concat_ws('|', ""NR_FACTURI"", ""BAZA"", ""TVA"") FROM {Tabel("N.DT.SAFT.1")} WHERE ""LUNA"" = '202502'"))
+        Assert.Equal("2|2500.00|95.00", Sql($"SELECT concat_ws('|', ""NR_FACTURI"", ""BAZA"", ""TVA"") FROM {Tabel("N.DT.SAFT.1")} WHERE ""LUNA"" = '202502'"))
         Assert.Equal("Kunde GmbH|2000.00|0.00", Sql($"SELECT concat_ws('|', ""CLIENT"", ""BAZA"", ""TVA"") FROM {Tabel("N.DT.SAFT.2")} WHERE ""NR"" = 'F002'"))
         Assert.Equal("A002|Lieferant AG|190.00", Sql($"SELECT concat_ws('|', ""NR"", ""FURNIZOR"", ""TVA_AUTOLICHIDAT"") FROM {Tabel("N.DT.SAFT.3")}"))
         Assert.Equal(3L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("O.DT.SAFT.1")}")))
