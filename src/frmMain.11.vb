@@ -231,11 +231,7 @@ Partial Public Class frmMain
         Try
             If def.sectiontype = 2 Then
                 Dim text = File.ReadAllText(Path.Combine(an, $"raport-SAFT-{nume}.txt"))
-                Dim id As Object
-                Using cmd As New NpgsqlCommand($"SELECT id FROM {_schemaDosar}.structure WHERE sectioncode = @c", conn)
-                    cmd.Parameters.AddWithValue("c", cod)
-                    id = cmd.ExecuteScalar()
-                End Using
+                Dim id = EnsureSection(conn, cod, def.sectionname, def.sectiontype, def.parent, bgWorker)
                 Using cmd As New NpgsqlCommand($"UPDATE {_schemaDosar}.tbl_{id} SET txt = @t WHERE id = 1", conn)
                     cmd.Parameters.AddWithValue("t", TextToRtf(text))
                     cmd.ExecuteNonQuery()
