@@ -63,7 +63,7 @@ Public NotInheritable Class ComenziDosarSaft
             If lipsaSaft.Count > 0 Then
                 ctx.Adauga(sursa, "SARIT", $"centralizatorul SAF-T nu are toate coloanele folosite de comenzi ({lipsaSaft.Count} lipsa) - comenzile nu au fost create")
                 tx.Rollback()
-                Return rez
+                Exit Try
             End If
             Dim jurnal = gr.GetProperty("jurnal").GetString,
                 avertJurnal = ctx.VerificaJurnal(jurnal, gr.GetProperty("coloana_partener").GetString)

@@ -125,8 +125,8 @@ Friend Module PythonLocal
                     Using baza = RegistryKey.OpenBaseKey(hive, view)
                         Using core = baza.OpenSubKey("Software\Python\PythonCore")
                             If core Is Nothing Then Continue For
-                            ' Version names sort as text, so "3.9" comes before "3.12".
-                            For Each versiune In core.GetSubKeyNames().OrderByDescending(Function(v) v)
+                            ' Newest first by major and minor number, so "3.12" comes before "3.9".
+                            For Each versiune In core.GetSubKeyNames().OrderByDescending(Function(v) Val(v.Split("."c)(0))).ThenByDescending(Function(v) Val(v.Split("."c).ElementAtOrDefault(1)))
                                 Using instalare = core.OpenSubKey(versiune & "\InstallPath")
                                     If instalare Is Nothing Then Continue For
                                     adauga(TryCast(instalare.GetValue("ExecutablePath"), String))

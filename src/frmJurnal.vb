@@ -184,8 +184,12 @@ Friend Class frmJurnal
                 sb.AppendLine(String.Join(",", dr.ItemArray.Select(Function(v) CStr(cape(v)))))
             Next
             ' The encoder writes a UTF-8 byte-order mark before the text.
-            File.WriteAllText(sfd.FileName, sb.ToString(), New UTF8Encoding(True))
-            _lblStare.Text = "Exportat: " & sfd.FileName
+            Try
+                File.WriteAllText(sfd.FileName, sb.ToString(), New UTF8Encoding(True))
+                _lblStare.Text = "Exportat: " & sfd.FileName
+            Catch ex As Exception
+                _lblStare.Text = "Eroare la export: " & ex.Message
+            End Try
         End Using
     End Sub
 

@@ -26,12 +26,12 @@ Partial Public Class frmMain
                             Case "SelectionStartDate"
                                 ' SelectionStartDate wins as soon as it is seen. For example,
                                 ' "2024-03-15" gives "202403".
-                                Dim m = Regex.Match(reader.ReadElementContentAsString().Trim(), "^(\d{4})-(\d{2})")
+                                Dim m = Regex.Match(reader.ReadString().Trim(), "^(\d{4})-(\d{2})")
                                 If m.Success Then Return m.Groups(1).Value & m.Groups(2).Value
                             Case "PeriodStart"
-                                periodStart = reader.ReadElementContentAsString().Trim()
+                                periodStart = reader.ReadString().Trim()
                             Case "PeriodStartYear"
-                                periodStartYear = reader.ReadElementContentAsString().Trim()
+                                periodStartYear = reader.ReadString().Trim()
                                 If periodStart IsNot Nothing AndAlso periodStartYear IsNot Nothing Then
                                     ' This only fires when PeriodStartYear comes after
                                     ' PeriodStart. For example, PeriodStart "3" and year "2024"

@@ -179,22 +179,32 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Splits the text into top-level objects by counting braces, then pulls fields out with
-    ''' regexes. Each regex takes the first match in the object text, nested objects included.
-    ''' Objects without "status" are dropped.
+    ''' Splits the text into top-level objects by counting braces outside quoted values, then
+    ''' pulls fields out with regexes. Each regex takes the first match in the object text, nested
+    ''' objects included. Objects without "status" are dropped.
     ''' </summary>
     Private Function ParseExtractionLogEntries(ByVal json As String) _
                         As List(Of Dictionary(Of String, String))
 
         Dim rezultat As New List(Of Dictionary(Of String, String))
         Dim nivelAcolade As Integer = 0
+        Dim inSir As Boolean = False, escapat As Boolean = False
         Dim bufferObiect As New System.Text.StringBuilder()
 
         For i As Integer = 0 To json.Length - 1
             Dim c As Char = json(i)
 
-            If c = "{"c Then nivelAcolade += 1
-            If c = "}"c Then nivelAcolade -= 1
+            ' A brace inside a quoted value, such as an error text, is not an object boundary.
+            If escapat Then
+                escapat = False
+            ElseIf inSir AndAlso c = "\"c Then
+                escapat = True
+            ElseIf c = """"c Then
+                inSir = Not inSir
+            ElseIf Not inSir Then
+                If c = "{"c Then nivelAcolade += 1
+                If c = "}"c Then nivelAcolade -= 1
+            End If
 
             ' Characters between objects, such as "[" or ",", are kept in the buffer and become
             ' part of the next object's text. The regexes ignore them.

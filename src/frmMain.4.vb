@@ -392,7 +392,7 @@ Partial Public Class frmMain
         ' Verificam daca exista deja date in dosar pentru modulele selectate
         If _connectionString IsNot Nothing AndAlso _schemaDosar IsNot Nothing Then
             ' Only sections the user may write are offered for confirmation. If the check throws,
-            ' processing continues as if no data existed, without asking.
+            ' processing does not start, so no data is overwritten without asking.
             Try
                 Dim dateExistente = CheckExistingSaftData()
                 Dim dateExistenteFiltered = dateExistente.Where(Function(d) d.SectionCodes.All(Function(c) PoateScrieInDosar(c))).ToList()
@@ -429,12 +429,18 @@ Partial Public Class frmMain
                         Next
                     End Using
                 End If
-            Catch
-                ' Daca verificarea esueaza, continuam cu procesarea
+            Catch ex As Exception
+                WriteDebugLog($"Verificare date existente: {ex}")
+                MessageBox.Show("Datele existente in dosar nu au putut fi verificate. Procesarea nu porneste.", "Date existente",
+                    MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ReactivateControls()
+                Return
             End Try
         End If
 
         ' Pre-verificare B.5.1: foaia contine deja valori la indicatori (An curent)?
+        ' Each run records only its own decision; a skipped or failed check leaves it empty.
+        _decizieB51 = ""
         If _connectionString IsNot Nothing AndAlso _schemaDosar IsNot Nothing AndAlso
            Regex.IsMatch(_schemaDosar, "^[\p{L}_][\p{L}\p{N}_$]*$") Then
             ' The schema name is spliced into the SQL text, so this check runs only when the name

@@ -404,6 +404,9 @@ Partial Public Class frmMain
         sw.Start()
         Try
             Using proc As Process = Process.Start(psi)
+                ' stderr is read in the background while stdout is read below, so a script that
+                ' fills one pipe never waits on the other.
+                Dim citireStdErr = proc.StandardError.ReadToEndAsync()
                 ' Resursele raportate de script prin liniile ##RESURSE## din stdout
                 Dim procesorCopii As TimeSpan = TimeSpan.Zero
                 Dim memorieCopii As Long = 0
@@ -418,8 +421,8 @@ Partial Public Class frmMain
                         End If
                     End If
                 End While
-                ' stderr is read only after stdout reaches end of stream.
-                Dim stdErr As String = proc.StandardError.ReadToEnd()
+                ' stderr is reported only after stdout reaches end of stream.
+                Dim stdErr As String = citireStdErr.Result
                 If Not String.IsNullOrWhiteSpace(stdErr) Then
                     bgWorker.ReportProgress(0, "")
                     bgWorker.ReportProgress(0, "ERORI Python:")

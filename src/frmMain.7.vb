@@ -583,7 +583,8 @@ Partial Public Class frmMain
                 Next
             End Using
         Catch
-            ' Ignore errors checking existing data
+            ' The caller does not start processing when the check fails.
+            Throw
         End Try
 
         Return result

@@ -292,7 +292,7 @@ Partial Public Class frmMain
         Dim csvHeaders = ParseCsvLine(csvRecords(0)).Select(Function(h) h.Trim()).ToArray()
 
         ' Asigură că toate coloanele CSV există in tabel (case-sensitive cu quotes)
-        Dim existingCols As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim existingCols As New HashSet(Of String)(StringComparer.Ordinal)
         Using cmd As New NpgsqlCommand("SELECT column_name FROM information_schema.columns WHERE table_schema = @s AND table_name = @t", conn)
             cmd.Parameters.AddWithValue("s", _schemaDosar)
             cmd.Parameters.AddWithValue("t", tableName)

@@ -71,6 +71,21 @@ Public Class ConexiuneTests
         Assert.Equal(CLng(Sql("SELECT COUNT(*) FROM public.priratia_jurnal_aplicatii")), CLng(randuri.Count))
         Assert.True(JurnalAplicatii.VerificaLant().Valid)
 
+        ' The export goes to a file that another program holds open: the status line says so.
+        Dim cale = Path.Combine(Path.GetTempPath(), $"jurnal_{Guid.NewGuid():N}.csv")
+        Using deschis As New FileStream(cale, FileMode.Create, FileAccess.Write, FileShare.None),
+              dialog = LaDialog(Function(d) d.GetType().Name = "DialogForm",
+                                Sub(d)
+                                    ' Mono's file dialog takes any close but its Save button as Cancel unless told otherwise.
+                                    Dim salvare = CType(Camp(d, "owner"), FileDialog)
+                                    salvare.FileName = cale
+                                    GetType(FileDialog).GetField("disable_form_closed_event", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(salvare, True)
+                                    d.DialogResult = DialogResult.OK
+                                End Sub)
+            Invoca(jurnal, "Exporta")
+        End Using
+        Assert.StartsWith("Eroare la export", CType(Camp(jurnal, "_lblStare"), Label).Text)
+
         Sql("UPDATE public.priratia_jurnal_aplicatii SET rezultat = 'MODIFICAT' WHERE eveniment = 'DOSAR_SELECTAT'")
         Dim rez = JurnalAplicatii.VerificaLant()
         Assert.False(rez.Valid)

@@ -55,6 +55,10 @@ Public Class ProcesareTests
     <Fact>
     Public Sub ORulareFaraSuprascriereRefolosesteLunileSiPastreazaBalantaNebifata()
         Dim folder = FolderDate()
+        ' January names its month by PeriodStart and PeriodStartYear, with no whitespace between them.
+        Dim ianuarie = Path.Combine(folder, "D406_RO100_202501.xml")
+        File.WriteAllText(ianuarie, File.ReadAllText(ianuarie).Replace("<SelectionStartDate>2025-01-01</SelectionStartDate><SelectionEndDate>2025-01-31</SelectionEndDate>",
+            "<PeriodStart>1</PeriodStart><PeriodStartYear>2025</PeriodStartYear><PeriodEnd>1</PeriodEnd><PeriodEndYear>2025</PeriodEndYear>"))
         Dim f = FormularConectat("admin", "admin123", "A1")
         Proceseaza(f, folder, BalantaSiJurnal)
         Dim note = Path.Combine(folder, "RO100_date_2025", "202501", "Note.csv")
@@ -73,6 +77,17 @@ Public Class ProcesareTests
         Assert.Contains("T99", File.ReadAllText(note))
         Assert.Equal(33L, CLng(Sql($"SELECT COUNT(*) FROM {Tabel("RJ")}")))
         Assert.Equal(1D, CDec(Sql($"SELECT ""SID"" FROM {Tabel("BAL.AN.CURENT")} WHERE ""CONT"" = '5121'")))
+    End Sub
+
+    <Fact>
+    Public Sub UnScriptCareScrieMultPeStderrNuBlocheazaRularea()
+        ' More text on stderr than a pipe holds, then a line on stdout; the alarm ends a script left waiting.
+        Dim script = Path.Combine(Path.GetTempPath(), $"evnovia_{Guid.NewGuid():N}.py")
+        File.WriteAllText(script, "import signal, sys" & vbLf & "signal.alarm(15)" & vbLf & "sys.stderr.write('avertisment\n' * 20000)" & vbLf & "print('gata')" & vbLf)
+        Dim f As New frmMain()
+        CType(Camp(f, "bgWorker"), ComponentModel.BackgroundWorker).WorkerReportsProgress = True
+        Assert.True(CBool(Invoca(f, "RunPythonScript", script, "")))
+        Assert.Contains("gata", f.txtLog.Text)
     End Sub
 
 End Class
