@@ -20,7 +20,7 @@ Public NotInheritable Class ComenziDosarSaft
         End Using
     End Function
 
-    Private Shared Function Date_() As JsonElement
+    Private Shared Function DateComenzi() As JsonElement
         SyncLock _blocare
             If _date Is Nothing Then _date = JsonDocument.Parse(Resursa("comenzi_dosar.json"))
         End SyncLock
@@ -45,7 +45,7 @@ Public NotInheritable Class ComenziDosarSaft
         Try
             ' An unknown group throws here, before the transaction exists, so Rollback gets
             ' Nothing and does nothing.
-            Dim gr = Date_.GetProperty("grupuri").GetProperty(grup)
+            Dim gr = DateComenzi.GetProperty("grupuri").GetProperty(grup)
             tx = conn.BeginTransaction
             ' SET LOCAL lasts only for this transaction. A lock held longer than 5 seconds
             ' raises 55P03, which the first Catch turns into a single "nothing changed"
@@ -80,7 +80,7 @@ Public NotInheritable Class ComenziDosarSaft
             Next
             ' Tests run after the sections, and only those whose code starts with the group
             ' name and a dot.
-            For Each test In Date_.GetProperty("corectii_teste").EnumerateArray
+            For Each test In DateComenzi.GetProperty("corectii_teste").EnumerateArray
                 If test.GetProperty("cod").GetString.StartsWith(grup & ".") Then ctx.CorecteazaTest(test)
             Next
             ' Commit happens only if some step changed data. A run that only finds sections up
@@ -107,11 +107,11 @@ Public NotInheritable Class ComenziDosarSaft
         End Try
         ' Up-to-date results with no detail are grouped into one summary line. Every other
         ' result is printed on its own line.
-        Dim noi = rez.Where(Function(a) a.Rezultat = "LA_ZI" AndAlso String.IsNullOrEmpty(a.Detaliu)).ToList
+        Dim laZi = rez.Where(Function(a) a.Rezultat = "LA_ZI" AndAlso String.IsNullOrEmpty(a.Detaliu)).ToList
         For Each r In rez.Where(Function(a) Not (a.Rezultat = "LA_ZI" AndAlso String.IsNullOrEmpty(a.Detaliu)))
             If mesaj IsNot Nothing Then mesaj.Invoke($"  [{r.Rezultat.Replace("_", " ")}] {r.Sectiune}{If(String.IsNullOrEmpty(r.Detaliu), "", " - " & r.Detaliu)}")
         Next
-        If noi.Count > 0 AndAlso mesaj IsNot Nothing Then mesaj.Invoke($"  [OK] la zi: {String.Join(", ", noi.Select(Function(a) a.Sectiune))}")
+        If laZi.Count > 0 AndAlso mesaj IsNot Nothing Then mesaj.Invoke($"  [OK] la zi: {String.Join(", ", laZi.Select(Function(a) a.Sectiune))}")
         Return rez
     End Function
 
@@ -191,7 +191,7 @@ Public NotInheritable Class ComenziDosarSaft
             Dim idJ = IdSectiune(codJurnal)
             If Not idJ.HasValue OrElse Not TabelExista($"tbl_{idJ.Value}") Then Return $"dosarul nu are sectiunea {codJurnal}"
             Dim colJurnal = Coloane($"tbl_{idJ.Value}")
-            Dim coloaneNumericeJurnal = Date_.GetProperty("coloane_jurnal_numerice").EnumerateArray.Select(Function(x) x.GetString).ToList
+            Dim coloaneNumericeJurnal = DateComenzi.GetProperty("coloane_jurnal_numerice").EnumerateArray.Select(Function(x) x.GetString).ToList
             Dim lipsa = {"DATA", "NR", colPartener, "CUI"}.Concat(coloaneNumericeJurnal).Where(Function(c) Not colJurnal.ContainsKey(c)).ToList
             If lipsa.Count > 0 Then
                 Return $"{codJurnal} are alta structura in acest dosar (lipsesc: {String.Join(", ", lipsa)})"
@@ -349,12 +349,12 @@ Public NotInheritable Class ComenziDosarSaft
             ' Only columns this dossier's structure table actually has are inserted. Keys it
             ' lacks are dropped from the INSERT.
             Dim colSect = Coloane("structure")
-            Dim vals2 = vals.Where(Function(v) colSect.ContainsKey(v.Key)).ToList
-            Using cmd As New Npgsql.NpgsqlCommand($"INSERT INTO {Schema}.structure ({String.Join(", ", vals2.Select(Function(v) v.Key))}) " &
-                "VALUES (" & String.Join(", ", vals2.Select(Function(v, i) If(TypeOf v.Value Is String AndAlso CStr(v.Value) = "now()", "now()", $"@v{i}"))) & ")", Conn)
-                For i As Integer = 0 To vals2.Count - 1
-                    If TypeOf vals2(i).Value Is String AndAlso CStr(vals2(i).Value) = "now()" Then Continue For
-                    cmd.Parameters.AddWithValue($"v{i}", If(vals2(i).Value, DBNull.Value))
+            Dim valsPrezente = vals.Where(Function(v) colSect.ContainsKey(v.Key)).ToList
+            Using cmd As New Npgsql.NpgsqlCommand($"INSERT INTO {Schema}.structure ({String.Join(", ", valsPrezente.Select(Function(v) v.Key))}) " &
+                "VALUES (" & String.Join(", ", valsPrezente.Select(Function(v, i) If(TypeOf v.Value Is String AndAlso CStr(v.Value) = "now()", "now()", $"@v{i}"))) & ")", Conn)
+                For i As Integer = 0 To valsPrezente.Count - 1
+                    If TypeOf valsPrezente(i).Value Is String AndAlso CStr(valsPrezente(i).Value) = "now()" Then Continue For
+                    cmd.Parameters.AddWithValue($"v{i}", If(valsPrezente(i).Value, DBNull.Value))
                 Next
                 cmd.ExecuteNonQuery()
             End Using
@@ -384,17 +384,17 @@ Public NotInheritable Class ComenziDosarSaft
             Dim v = s.GetProperty("versiuni_anterioare_comanda"), d = s.GetProperty("versiuni_anterioare_descriere")
             ' The stored description may be replaced if it is blank or its hash matches a
             ' previously shipped version. Otherwise it counts as edited locally and is kept.
-            Dim descrAP = String.IsNullOrWhiteSpace(descrDosar) OrElse d.TryGetProperty(mdDescr, Nothing)
+            Dim descrInlocuibila = String.IsNullOrWhiteSpace(descrDosar) OrElse d.TryGetProperty(mdDescr, Nothing)
             Dim descrLaZi = (mdDescr = s.GetProperty("md5_descriere").GetString)
             If mdText = s.GetProperty("md5_comanda").GetString Then
-                If descrLaZi OrElse Not descrAP Then
+                If descrLaZi OrElse Not descrInlocuibila Then
                     Adauga(cod, "LA_ZI", If(descrLaZi, "", "descrierea modificata in dosar a fost pastrata"))
                 Else
                     Exec(Conn, $"UPDATE {Schema}.{tbl} SET description = @p0 WHERE id = 1", descriere)
                     Adauga(cod, "ACTUALIZAT", "descrierea comenzii adusa la versiunea curenta")
                 End If
             ElseIf String.IsNullOrWhiteSpace(textDosar) OrElse v.TryGetProperty(mdText, Nothing) Then
-                Dim pastrDescr = Not descrLaZi AndAlso Not descrAP
+                Dim pastrDescr = Not descrLaZi AndAlso Not descrInlocuibila
                 If Debug IsNot Nothing Then
                     Debug.Invoke($"Comenzi dosar: {cod} - text anterior (md5 {mdText}) inlocuit; descriere (md5 {mdDescr}): " &
                         If(descrLaZi, "la zi", If(pastrDescr, "modificata local - pastrata", "inlocuita")))

@@ -205,13 +205,13 @@ Friend Class DurateProcesare
             ' incarca tabele, respectiv alte operatii pentru celelalte.
             Dim alte = Math.Max(0.0, e.Durata.TotalSeconds - e.Calcul.TotalSeconds)
             Dim dosar = If(e.IncarcareDosar, alte, 0.0)
-            Dim altetx = If(e.IncarcareDosar, 0.0, alte)
+            Dim alteOperatii = If(e.IncarcareDosar, 0.0, alte)
             sb.AppendLine(String.Join(",", {
                 e.Nr.ToString(inv), esc(e.Denumire), esc(e.Modul),
                 e.Durata.TotalSeconds.ToString("0.00", inv),
                 e.Calcul.TotalSeconds.ToString("0.00", inv),
                 dosar.ToString("0.00", inv),
-                altetx.ToString("0.00", inv),
+                alteOperatii.ToString("0.00", inv),
                 e.Procesor.TotalSeconds.ToString("0.00", inv),
                 (e.MemorieMaxBytes / 1048576.0).ToString("0.0", inv),
                 (e.Durata.TotalSeconds * 100 / totalSec).ToString("0.00", inv)}))

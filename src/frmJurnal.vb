@@ -175,13 +175,13 @@ Friend Class frmJurnal
             Dim sb As New StringBuilder()
             ' Every field is quoted and inner quotes are doubled, e.g. a"b becomes "a""b". Commas
             ' and line breaks inside a value then stay in one field.
-            Dim cape = Function(v As Object) As String
+            Dim campCsv = Function(v As Object) As String
                            Dim s = If(IsDBNull(v) OrElse v Is Nothing, "", v.ToString())
                            Return """" & s.Replace("""", """""") & """"
                        End Function
-            sb.AppendLine(String.Join(",", _tabel.Columns.Cast(Of DataColumn)().Select(Function(c) CStr(cape(c.ColumnName)))))
+            sb.AppendLine(String.Join(",", _tabel.Columns.Cast(Of DataColumn)().Select(Function(c) CStr(campCsv(c.ColumnName)))))
             For Each dr As DataRow In _tabel.Rows
-                sb.AppendLine(String.Join(",", dr.ItemArray.Select(Function(v) CStr(cape(v)))))
+                sb.AppendLine(String.Join(",", dr.ItemArray.Select(Function(v) CStr(campCsv(v)))))
             Next
             ' The encoder writes a UTF-8 byte-order mark before the text.
             Try

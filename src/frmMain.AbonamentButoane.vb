@@ -283,46 +283,46 @@ Partial Public Class frmMain
             Return
         End Try
 
-        Dim slabite As New List(Of String)
-        Dim ramanePeClienti As New List(Of String)
+        Dim moduleFaraDrept As New List(Of String)
+        Dim moduleCuDrept As New List(Of String)
         For Each sectiune In ModuleSectiuni()
             If Not sectiune.casuta.Checked Then Continue For   ' modul nebifat
             ' A module counts as writable only if the user may write every table of its section. A
             ' single table without rights marks the whole module.
             If sectiune.sectiuni.All(Function(s) _drepturi.PoateScrie(s.tabel, s.parinte)) Then
-                ramanePeClienti.Add(sectiune.eticheta)   ' are drept - ramane bifat
+                moduleCuDrept.Add(sectiune.eticheta)   ' are drept - ramane bifat
             Else
-                slabite.Add(sectiune.eticheta)           ' fara drept de scriere
+                moduleFaraDrept.Add(sectiune.eticheta)           ' fara drept de scriere
             End If
         Next
 
         ' Module bifate fara drept de scriere sau niciun modul bifat =>
         ' procesarea nu porneste.
-        If slabite.Count > 0 OrElse ramanePeClienti.Count = 0 Then
+        If moduleFaraDrept.Count > 0 OrElse moduleCuDrept.Count = 0 Then
             ' The rule is all or nothing. One checked module without write rights refuses the
             ' entire run, even when the other checked modules are allowed.
             WriteDebugLog($"Procesare refuzata: {_utilizator.Username} -> {_codDosar}, " &
-                          $"module fara drept: {String.Join(", ", slabite)}")
+                          $"module fara drept: {String.Join(", ", moduleFaraDrept)}")
             ' Procesarea respinsa se inregistreaza in jurnal
             JurnalAplicatii.Scrie("PROCESARE_REFUZATA", "REFUZAT", _codDosar,
                 New Dictionary(Of String, Object) From {
-                    {"module_fara_drept", slabite},
-                    {"module_bifate", ramanePeClienti}
+                    {"module_fara_drept", moduleFaraDrept},
+                    {"module_bifate", moduleCuDrept}
                 }, Nothing)
             ' The operations journal records only missing rights. A run with nothing selected goes
             ' only to the application journal.
-            If slabite.Count > 0 Then
+            If moduleFaraDrept.Count > 0 Then
                 ScrieJurnalOperatii(
                     "Import SAF-T refuzat (fara drept de scriere): " &
-                    String.Join(", ", slabite))
+                    String.Join(", ", moduleFaraDrept))
             End If
             ' The first text covers a selection that is empty. The second lists the modules
             ' refused for missing write rights.
             MessageBox.Show(
-                If(ramanePeClienti.Count = 0 AndAlso slabite.Count = 0,
+                If(moduleCuDrept.Count = 0 AndAlso moduleFaraDrept.Count = 0,
                    "Nu este selectat niciun modul pe care il puteti procesa in acest dosar.",
                    "Nu aveti drept de scriere in dosar pentru: " &
-                   String.Join(", ", slabite) & "." & Environment.NewLine &
+                   String.Join(", ", moduleFaraDrept) & "." & Environment.NewLine &
                    "Modulele respective au fost dezactivate."),
                 "Acces", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             AplicaDrepturiModule(True)
@@ -330,7 +330,7 @@ Partial Public Class frmMain
         End If
         ' The list is joined with ", " and split on the same separator for the journal entry, so
         ' the two must stay identical.
-        _moduleProcesate = String.Join(", ", ramanePeClienti)
+        _moduleProcesate = String.Join(", ", moduleCuDrept)
 
         ' Dezactivare butoane si controale
         btnProcesare.Enabled = False
@@ -350,10 +350,10 @@ Partial Public Class frmMain
         lblEtapa.Text = ""
 
         ' Fisierul de log al procesarii, in folderul selectat
-        Dim dataCripta = DateTime.Now.ToString("yyyyMMdd_HHmmss")
+        Dim marcaTimp = DateTime.Now.ToString("yyyyMMdd_HHmmss")
         ' The log file is created in the selected source folder, named with a timestamp to the
         ' second.
-        _logFilePath = Path.Combine(txtFolder.Text, $"evnovia_log_{dataCripta}.txt")
+        _logFilePath = Path.Combine(txtFolder.Text, $"evnovia_log_{marcaTimp}.txt")
 
         Try
             File.WriteAllText(_logFilePath,
@@ -468,7 +468,7 @@ Partial Public Class frmMain
                             {20, "Cifra de afaceri"},
                             {30, "Profit inainte de impozitare"}
                         }
-                        Dim linsTexte As New List(Of String)
+                        Dim liniiCuValori As New List(Of String)
                         ' Liniile 10, 20, 30 care au deja valori la An curent
                         Using cmdL As New NpgsqlCommand(
                             $"SELECT ""Nr"", COALESCE(""An_curent"", 0) FROM {tabNumeCheck} WHERE ""Nr"" IN (10, 20, 30) AND COALESCE(""An_curent"", 0) <> 0 ORDER BY ""Nr""",
@@ -478,16 +478,16 @@ Partial Public Class frmMain
                                     Dim nr As Integer = Convert.ToInt32(rdr.GetValue(0))
                                     Dim val As Double = Convert.ToDouble(rdr.GetValue(1))
                                     Dim label As String = If(indicatoriB51.ContainsKey(nr), indicatoriB51(nr), $"linia {nr}")
-                                    linsTexte.Add($"  - linia {nr} ({label}): {val:N2}")
+                                    liniiCuValori.Add($"  - linia {nr} ({label}): {val:N2}")
                                 End While
                             End Using
                         End Using
-                        If linsTexte.Count > 0 Then
+                        If liniiCuValori.Count > 0 Then
                             Dim msg As String =
                                 "Foaia de lucru B.5.1 (Pragul de semnificatie) contine deja valori " &
                                 "la indicatori (An curent):" & Environment.NewLine &
                                 Environment.NewLine &
-                                String.Join(Environment.NewLine, linsTexte) & Environment.NewLine &
+                                String.Join(Environment.NewLine, liniiCuValori) & Environment.NewLine &
                                 Environment.NewLine &
                                 "Acestea pot fi introduse manual de auditor." & Environment.NewLine &
                                 "Doriti sa fie SUPRASCRISE cu valorile calculate din SAF-T?" & Environment.NewLine &
@@ -504,7 +504,7 @@ Partial Public Class frmMain
                             _decizieB51 = If(par.SuprascrieB51,
                                 "valori existente suprascrise (aprobat)",
                                 "valori existente pastrate")
-                            WriteDebugLog($"B.5.1 pre-check: {linsTexte.Count} linii cu valori existente; suprascriere aprobata = {par.SuprascrieB51}")
+                            WriteDebugLog($"B.5.1 pre-check: {liniiCuValori.Count} linii cu valori existente; suprascriere aprobata = {par.SuprascrieB51}")
                         Else
                             ' With no existing values there is nothing to lose, and the sheet is
                             ' filled automatically.
@@ -529,30 +529,30 @@ Partial Public Class frmMain
         _randuriInainte = NumaraRanduriSectiuni()
 
         ' Datele existente in dosar care NU vor fi suprascrise
-        Dim skipDb11 As New List(Of String)
-        If par.SkipDbBalante Then skipDb11.Add("Balante")
-        If par.SkipDbRJ Then skipDb11.Add("Registru jurnal")
-        If par.SkipDbClienti Then skipDb11.Add("Clienti")
-        If par.SkipDbFurnizori Then skipDb11.Add("Furnizori")
-        If par.SkipDbVanzari Then skipDb11.Add("Vanzari")
-        If par.SkipDbAchizitii Then skipDb11.Add("Cumparari")
-        If par.SkipDbPlati Then skipDb11.Add("Plati / incasari")
-        If par.SkipDbTaxe Then skipDb11.Add("Taxe (TVA)")
+        Dim datePastrate As New List(Of String)
+        If par.SkipDbBalante Then datePastrate.Add("Balante")
+        If par.SkipDbRJ Then datePastrate.Add("Registru jurnal")
+        If par.SkipDbClienti Then datePastrate.Add("Clienti")
+        If par.SkipDbFurnizori Then datePastrate.Add("Furnizori")
+        If par.SkipDbVanzari Then datePastrate.Add("Vanzari")
+        If par.SkipDbAchizitii Then datePastrate.Add("Cumparari")
+        If par.SkipDbPlati Then datePastrate.Add("Plati / incasari")
+        If par.SkipDbTaxe Then datePastrate.Add("Taxe (TVA)")
 
         ' In VB, a Nothing string compares equal to "", so an unset decision is journaled as "nu
         ' se aplica".
-        Dim scItems As New Dictionary(Of String, Object) From {
+        Dim detaliiJurnal As New Dictionary(Of String, Object) From {
             {"module", _moduleProcesate.Split({", "}, StringSplitOptions.RemoveEmptyEntries).ToList()},
             {"suprascriere_fisiere", par.Suprascriere},
             {"cui", par.CUI},
             {"folder", par.FolderPath},
             {"fisiere_saft", AmprenteFisiereSaft(par.FolderPath)},
-            {"date_existente_pastrate_nesuprascrise", skipDb11},
+            {"date_existente_pastrate_nesuprascrise", datePastrate},
             {"foaia_B51", If(_decizieB51 = "", "nu se aplica", _decizieB51)}
         }
 
         ' Daca evenimentul de pornire nu poate fi scris in jurnal, procesarea nu porneste.
-        If Not JurnalAplicatii.Scrie("PROCESARE_START", "OK", _codDosar, scItems, Nothing) Then
+        If Not JurnalAplicatii.Scrie("PROCESARE_START", "OK", _codDosar, detaliiJurnal, Nothing) Then
             WriteDebugLog(
                 $"Jurnal: evenimentul de pornire nu a putut fi scris: {JurnalAplicatii.UltimaEroare}")
             MessageBox.Show(

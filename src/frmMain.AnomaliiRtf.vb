@@ -20,14 +20,14 @@ Partial Public Class frmMain
             If liniiSinteza.Length < 1 Then Exit Sub
 
             Dim hdrSinteza() As String = ParseCsvLine(liniiSinteza(0))
-            Dim hdrSinteza2 As List(Of String) = hdrSinteza.Select(Function(x) x.Trim().Trim(""""c)).ToList
-            Dim idxCodSinteza = hdrSinteza2.IndexOf("COD")
-            Dim idxAnomSinteza = hdrSinteza2.IndexOf("ANOMALIE")
-            Dim idxFisier = hdrSinteza2.IndexOf("FISIER_TRANZACTII")
+            Dim coloaneSinteza As List(Of String) = hdrSinteza.Select(Function(x) x.Trim().Trim(""""c)).ToList
+            Dim idxCodSinteza = coloaneSinteza.IndexOf("COD")
+            Dim idxAnomSinteza = coloaneSinteza.IndexOf("ANOMALIE")
+            Dim idxFisier = coloaneSinteza.IndexOf("FISIER_TRANZACTII")
             If idxCodSinteza < 0 OrElse idxFisier < 0 Then Exit Sub
 
             ' Dictionar: cod_anomalie -> (fisier_tranzactii, anomalie_descr)
-            Dim otranByAnom As New Dictionary(Of String, Tuple(Of String, String))
+            Dim tranzactiiPeAnomalie As New Dictionary(Of String, Tuple(Of String, String))
             For Each lineRaw As String In liniiSinteza.Skip(1)
                 If String.IsNullOrWhiteSpace(lineRaw) Then Continue For
                 Dim cells() As String = ParseCsvLine(lineRaw).Select(Function(x) x.Trim().Trim(""""c)).ToArray()
@@ -35,8 +35,8 @@ Partial Public Class frmMain
                 Dim codA As String = cells(idxCodSinteza)
                 Dim fisierTrz As String = cells(idxFisier)
                 Dim anomDesc As String = If(idxAnomSinteza >= 0 AndAlso idxAnomSinteza < cells.Length, cells(idxAnomSinteza), "")
-                If fisierTrz <> "" AndAlso Not otranByAnom.ContainsKey(codA) Then
-                    otranByAnom(codA) = Tuple.Create(fisierTrz, anomDesc)
+                If fisierTrz <> "" AndAlso Not tranzactiiPeAnomalie.ContainsKey(codA) Then
+                    tranzactiiPeAnomalie(codA) = Tuple.Create(fisierTrz, anomDesc)
                 End If
             Next
 
@@ -49,8 +49,8 @@ Partial Public Class frmMain
             }
 
 
-            ' Pasul 3: Creeaza sectiunile de tranzactii pentru anomaliile cu otranByAnom
-            For Each kv In otranByAnom.OrderBy(Function(x) x.Key)
+            ' Pasul 3: Creeaza sectiunile de tranzactii pentru anomaliile cu tranzactiiPeAnomalie
+            For Each kv In tranzactiiPeAnomalie.OrderBy(Function(x) x.Key)
                 Dim codAnomalie As String = kv.Key
                 Dim caleTranzactii As String = Path.Combine(dirSinteza, kv.Value.Item1)
                 Dim descAnomalie As String = kv.Value.Item2
@@ -77,9 +77,9 @@ Partial Public Class frmMain
                     cmdDrop.ExecuteNonQuery()
                 End Using
 
-                Dim cbuf As String = String.Format("CREATE TABLE {0} (id serial PRIMARY KEY", tableNameT) _
+                Dim comandaCreare As String = String.Format("CREATE TABLE {0} (id serial PRIMARY KEY", tableNameT) _
                     & String.Concat(trCols.Select(Function(c) String.Format(", ""{0}"" text", c.Replace("""", """""")))) & ")"
-                Using cmd As New NpgsqlCommand(cbuf, conn)
+                Using cmd As New NpgsqlCommand(comandaCreare, conn)
                     cmd.ExecuteNonQuery()
                 End Using
 
@@ -113,7 +113,7 @@ Partial Public Class frmMain
             For Each sec In sectiuniOrfanT
                 ' Extrage codul anomaliei din sectioncode (SAFT.ANOMALII.NNN)
                 Dim codA As String = sec.Item2.Substring("SAFT.ANOMALII.".Length)
-                If Not otranByAnom.ContainsKey(codA) Then
+                If Not tranzactiiPeAnomalie.ContainsKey(codA) Then
                     ' Anomalia nu mai e in sinteza -> verifica permisiune si goleste
                     If PoateScrieInDosar(sec.Item2, "SAFT.ANOMALII") Then
                         Dim tblName As String = String.Format("{0}.tbl_{1}", _schemaDosar, sec.Item1)
@@ -224,11 +224,11 @@ Partial Public Class frmMain
             bgWorker.ReportProgress(0, String.Format("  [OK] Creat {0} (id={1}, type={2}, parent={3})", sec.code, secId, sec.type, parentId))
 
             ' Creeaza tabelul fizic (table + sequence pentru tabele de date, id=1 pentru note text)
-            Dim secretaDateTbl As String = String.Format("tbl_{0}", secId)
+            Dim tabelSectiune As String = String.Format("tbl_{0}", secId)
             If sec.type = 6 Then
-                Dim sequenceName As String = String.Format("{0}_id_seq", secretaDateTbl)
+                Dim sequenceName As String = String.Format("{0}_id_seq", tabelSectiune)
                 Using cmdDropTbl As New NpgsqlCommand(
-                    String.Format("DROP TABLE IF EXISTS {0}.{1} CASCADE", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("DROP TABLE IF EXISTS {0}.{1} CASCADE", _schemaDosar, tabelSectiune), conn)
                     cmdDropTbl.ExecuteNonQuery()
                 End Using
                 Using cmdDropSeq As New NpgsqlCommand(
@@ -240,23 +240,23 @@ Partial Public Class frmMain
                     cmdCrSeq.ExecuteNonQuery()
                 End Using
                 Using cmdTrTbl As New NpgsqlCommand(
-                    String.Format("CREATE TABLE {0}.{1} (", _schemaDosar, secretaDateTbl) _
+                    String.Format("CREATE TABLE {0}.{1} (", _schemaDosar, tabelSectiune) _
                     & String.Format("id integer NOT NULL DEFAULT nextval('{0}.{1}'::regclass), ", _schemaDosar, sequenceName) _
                     & """RefName"" integer, specialdata bigint DEFAULT 0, " _
-                    & String.Format("CONSTRAINT {0}_pkey PRIMARY KEY (id)", secretaDateTbl) _
+                    & String.Format("CONSTRAINT {0}_pkey PRIMARY KEY (id)", tabelSectiune) _
                     & ") WITH (OIDS = FALSE, autovacuum_enabled = TRUE)", conn)
                     cmdTrTbl.ExecuteNonQuery()
                 End Using
                 Using cmdOwn As New NpgsqlCommand(
-                    String.Format("ALTER TABLE {0}.{1} OWNER TO priratia", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("ALTER TABLE {0}.{1} OWNER TO priratia", _schemaDosar, tabelSectiune), conn)
                     cmdOwn.ExecuteNonQuery()
                 End Using
                 Using cmdGr As New NpgsqlCommand(
-                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia", _schemaDosar, tabelSectiune), conn)
                     cmdGr.ExecuteNonQuery()
                 End Using
                 Using cmdGrA As New NpgsqlCommand(
-                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia_admins WITH GRANT OPTION", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia_admins WITH GRANT OPTION", _schemaDosar, tabelSectiune), conn)
                     cmdGrA.ExecuteNonQuery()
                 End Using
                 Using cmdGrS As New NpgsqlCommand(
@@ -267,37 +267,37 @@ Partial Public Class frmMain
                     String.Format("GRANT ALL ON SEQUENCE {0}.{1} TO priratia_admins WITH GRANT OPTION", _schemaDosar, sequenceName), conn)
                     cmdGrSa.ExecuteNonQuery()
                 End Using
-                WriteDebugLog(String.Format("  Creat tabel {0}.{1} (date + sequence)", _schemaDosar, secretaDateTbl))
+                WriteDebugLog(String.Format("  Creat tabel {0}.{1} (date + sequence)", _schemaDosar, tabelSectiune))
                 bgWorker.ReportProgress(0, String.Format("  [OK] Creat sectiune {0}", sec.code))
             ElseIf sec.type = 2 Then
                 Using cmdDropTbl As New NpgsqlCommand(
-                    String.Format("DROP TABLE IF EXISTS {0}.{1} CASCADE", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("DROP TABLE IF EXISTS {0}.{1} CASCADE", _schemaDosar, tabelSectiune), conn)
                     cmdDropTbl.ExecuteNonQuery()
                 End Using
                 Using cmdCrTbl As New NpgsqlCommand(
-                    String.Format("CREATE TABLE {0}.{1} (", _schemaDosar, secretaDateTbl) _
+                    String.Format("CREATE TABLE {0}.{1} (", _schemaDosar, tabelSectiune) _
                     & "id integer NOT NULL DEFAULT 1, txt text, " _
-                    & String.Format("CONSTRAINT {0}_pkey PRIMARY KEY (id)", secretaDateTbl) _
+                    & String.Format("CONSTRAINT {0}_pkey PRIMARY KEY (id)", tabelSectiune) _
                     & ") WITH (OIDS = FALSE, autovacuum_enabled = TRUE)", conn)
                     cmdCrTbl.ExecuteNonQuery()
                 End Using
                 Using cmdInit As New NpgsqlCommand(
-                    String.Format("ALTER TABLE {0}.{1} OWNER TO priratia", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("ALTER TABLE {0}.{1} OWNER TO priratia", _schemaDosar, tabelSectiune), conn)
                     cmdInit.ExecuteNonQuery()
                 End Using
                 Using cmdGr As New NpgsqlCommand(
-                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia", _schemaDosar, tabelSectiune), conn)
                     cmdGr.ExecuteNonQuery()
                 End Using
                 Using cmdGrA As New NpgsqlCommand(
-                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia_admins WITH GRANT OPTION", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("GRANT ALL ON TABLE {0}.{1} TO priratia_admins WITH GRANT OPTION", _schemaDosar, tabelSectiune), conn)
                     cmdGrA.ExecuteNonQuery()
                 End Using
                 Using cmdInit As New NpgsqlCommand(
-                    String.Format("INSERT INTO {0}.{1} (id) VALUES (1)", _schemaDosar, secretaDateTbl), conn)
+                    String.Format("INSERT INTO {0}.{1} (id) VALUES (1)", _schemaDosar, tabelSectiune), conn)
                     cmdInit.ExecuteNonQuery()
                 End Using
-                WriteDebugLog(String.Format("  Creat tabel {0}.{1} (nota text + rand initial)", _schemaDosar, secretaDateTbl))
+                WriteDebugLog(String.Format("  Creat tabel {0}.{1} (nota text + rand initial)", _schemaDosar, tabelSectiune))
                 bgWorker.ReportProgress(0, String.Format("  [OK] Creat sectiune {0}", sec.code))
             End If
         Next

@@ -19,7 +19,7 @@ Partial Public Class frmMain
             durate.Finalizeaza()
             ' This holds the labels of the modules that were not checked. It is passed as
             ' --nebifate and to Rezumat.
-            Dim modulePrebifate = New List(Of (eticheta As String, activ As Boolean)) From {
+            Dim moduleNebifate = New List(Of (eticheta As String, activ As Boolean)) From {
                 ("Balante", p.ProcBalante), ("Registru jurnal", p.ProcRJ), ("Clienti", p.ProcClienti),
                 ("Furnizori", p.ProcFurnizori), ("Vanzari", p.ProcVanzari), ("Cumparari", p.ProcAchizitii),
                 ("Plati / incasari, cashflow, decontari", p.ProcPlati), ("Taxe (TVA)", p.ProcTaxe),
@@ -33,17 +33,17 @@ Partial Public Class frmMain
 
             Dim scriptDurate = FindScript("genereaza_informatii_procesare.py")
             If scriptDurate IsNot Nothing Then
-                Dim versiuneScript = Assembly.GetExecutingAssembly().GetName().Version
+                Dim versiune = Assembly.GetExecutingAssembly().GetName().Version
                 ' The invariant culture always gives a "." decimal point, e.g. 12.3, whatever the
                 ' Windows locale.
-                Dim cultRo = CultureInfo.InvariantCulture
+                Dim invarianta = CultureInfo.InvariantCulture
                 Dim htmlDurate = Path.Combine(folderPath, $"{cui}_informatii_procesare.html")
                 ' Paths and timestamps are quoted so that spaces do not split the arguments.
                 Dim argDurate = $"""{csv}"" ""{htmlDurate}""" &
                                 $" --inceput ""{durate.Inceput:dd.MM.yyyy HH:mm:ss}"" --sfarsit ""{durate.Sfarsit:dd.MM.yyyy HH:mm:ss}""" &
-                                $" --total {durate.Total.TotalSeconds.ToString("0.0", cultRo)}" &
-                                $" --versiune ""{versiuneScript.Major}.{versiuneScript.Minor}.{versiuneScript.Build}""" &
-                                $" --nebifate ""{String.Join(";", modulePrebifate)}"""
+                                $" --total {durate.Total.TotalSeconds.ToString("0.0", invarianta)}" &
+                                $" --versiune ""{versiune.Major}.{versiune.Minor}.{versiune.Build}""" &
+                                $" --nebifate ""{String.Join(";", moduleNebifate)}"""
                 ' The report index is regenerated only when the durations page script succeeds.
                 If RunPythonScript(scriptDurate, argDurate) Then
                     Dim scriptIndex = FindScript("genereaza_index_rapoarte.py")
@@ -64,7 +64,7 @@ Partial Public Class frmMain
             ' Progress 0 leaves the bar alone, so the blank line and summary lines only go to the
             ' logs.
             bgWorker.ReportProgress(0, "")
-            For Each rand In durate.Rezumat(modulePrebifate)
+            For Each rand In durate.Rezumat(moduleNebifate)
                 bgWorker.ReportProgress(0, rand)
             Next
         Catch ex As Exception
@@ -154,7 +154,7 @@ Partial Public Class frmMain
     Private Sub bgWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles bgWorker.RunWorkerCompleted
         CleanupScripts()
 
-        Dim versiuneScript = Assembly.GetExecutingAssembly().GetName().Version
+        Dim versiune = Assembly.GetExecutingAssembly().GetName().Version
         ' Distinct keeps a section refused more than once from being listed twice.
         Dim modNeincarcate As String = If(_drepturi IsNot Nothing, String.Join(", ", _drepturi.Refuzuri.Distinct()), "")
 
@@ -193,7 +193,7 @@ Partial Public Class frmMain
 
         ' This is outside the try above, so the case log entry is written even if the application
         ' journal failed. ScrieJurnalOperatii handles its own errors.
-        ScrieJurnalOperatii($"Import SAF-T (PRIRATIA SAFT v{versiuneScript.Major}.{versiuneScript.Minor}.{versiuneScript.Build}) " &
+        ScrieJurnalOperatii($"Import SAF-T (PRIRATIA SAFT v{versiune.Major}.{versiune.Minor}.{versiune.Build}) " &
                             If(e.Error Is Nothing, "finalizat", "cu eroare") &
                             $"; module: {_moduleProcesate}" &
                             If(modNeincarcate.Length > 0, $"; sectiuni neincarcate (fara drept de scriere): {modNeincarcate}", "") &
