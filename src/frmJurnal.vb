@@ -197,14 +197,14 @@ Friend Class frmJurnal
         Try
             Cursor = Cursors.WaitCursor
             Dim rez = JurnalAplicatii.VerificaLant()
-            If rez.Item1 Then
-                MessageBox.Show($"Jurnalul este intact: {rez.Item2} inregistrari verificate, lantul de amprente este continuu.", "Integritatea jurnalului", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            If rez.Valid Then
+                MessageBox.Show($"Jurnalul este intact: {rez.Randuri} inregistrari verificate, lantul de amprente este continuu.", "Integritatea jurnalului", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
-                MessageBox.Show("ATENTIE: jurnalul a fost modificat in afara aplicatiilor PRIRATIA." & Environment.NewLine & rez.Item3, "Integritatea jurnalului", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                MessageBox.Show("ATENTIE: jurnalul a fost modificat in afara aplicatiilor PRIRATIA." & Environment.NewLine & rez.EroareLant, "Integritatea jurnalului", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
             ' The check and its outcome are themselves recorded in the log.
-            JurnalAplicatii.Scrie("JURNAL_VERIFICARE", If(rez.Item1, "OK", "ALTERAT"), Nothing,
-                New Dictionary(Of String, Object) From {{"randuri", rez.Item2}, {"problema", rez.Item3}}, Nothing)
+            JurnalAplicatii.Scrie("JURNAL_VERIFICARE", If(rez.Valid, "OK", "ALTERAT"), Nothing,
+                New Dictionary(Of String, Object) From {{"randuri", rez.Randuri}, {"problema", rez.EroareLant}}, Nothing)
         Catch ex As Exception
             MessageBox.Show("Verificarea nu a putut fi facuta: " & ex.Message, "Integritatea jurnalului", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally

@@ -283,8 +283,8 @@ Partial Public Class frmMain
                 New Dictionary(Of String, Object) From {
                     {"nivel", _drepturi.DescriereNivel},
                     {"module_fara_drept", ModuleSectiuni().
-                        Where(Function(m) _moduleDezactivate.Contains(m.Item1)).
-                        Select(Function(m) m.Item2).ToList()}
+                        Where(Function(m) _moduleDezactivate.Contains(m.casuta)).
+                        Select(Function(m) m.eticheta).ToList()}
                 }, Nothing)
         End If
 

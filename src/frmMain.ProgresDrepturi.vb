@@ -250,11 +250,11 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Balante and Registru jurnal each check one fixed section. The other modules check every
-    ''' section of their SAF-T group, with Item4 as the parent code. Excel has no entry here, so
+    ''' section of their SAF-T group, with its parent code. Excel has no entry here, so
     ''' rights never block it.
     ''' </summary>
     Private Function ModuleSectiuni() As List(Of (casuta As CheckBox, eticheta As String, sectiuni As List(Of (tabel As String, parinte As String))))
-        Dim simple = Function(grupParent As String) SectiuniSaft(grupParent).Select(Function(s) (tabel:=s.Item1, parinte:=s.Item4)).ToList()
+        Dim simple = Function(grupParent As String) SectiuniSaft(grupParent).Select(Function(s) (tabel:=s.sectioncode, parinte:=s.parent)).ToList()
         Return New List(Of (casuta As CheckBox, eticheta As String, sectiuni As List(Of (tabel As String, parinte As String)))) From {
             (chkBalante, "Balante", New List(Of (tabel As String, parinte As String)) From {("BAL.AN.CURENT", "U.BAL.DT")}),
             (chkRJ, "Registru jurnal", New List(Of (tabel As String, parinte As String)) From {("RJ", "U.RJ.DT")}),

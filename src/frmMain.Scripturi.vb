@@ -55,8 +55,8 @@ Partial Public Class frmMain
 
         Dim coduri As New List(Of String) From {"BAL.AN.CURENT", "BAL.AN.CURENT.EXTRA", "RJ"}
         For Each tip As String In {"H", "J", "N", "O", "I", "K", "RISC", "ANOM"}
-            ' Only sections whose Item3 is 6 are counted, keyed by Item1.
-            coduri.AddRange(SectiuniSaft(tip).Where(Function(s) s.Item3 = 6).Select(Function(s) s.Item1))
+            ' Only sections of type 6 are counted, keyed by their code.
+            coduri.AddRange(SectiuniSaft(tip).Where(Function(s) s.sectiontype = 6).Select(Function(s) s.sectioncode))
         Next
 
         Try

@@ -273,10 +273,10 @@ Partial Public Class frmMain
         Dim def = SectiuniSaft(grup).FirstOrDefault(Function(s) s.sectioncode = sectionCode)
         ' FirstOrDefault on a value tuple returns a tuple with Nothing fields when no code
         ' matches.
-        If def.Item1 Is Nothing Then Return False ' Sectiune nedefinita
+        If def.sectioncode Is Nothing Then Return False ' Sectiune nedefinita
 
         ' EnsureSection
-        Dim sectionId As Integer = EnsureSection(conn, def.Item1, def.Item2, def.Item3, def.Item4, bgWorker)
+        Dim sectionId As Integer = EnsureSection(conn, def.sectioncode, def.sectionname, def.sectiontype, def.parent, bgWorker)
         ' A negative id means the user may not write here, so nothing is loaded and the caller
         ' gets False.
         If sectionId < 0 Then Return False
@@ -357,7 +357,7 @@ Partial Public Class frmMain
         ' importedCount excludes skipped TOTAL rows. For example, 101 data lines with one TOTAL
         ' row should give DB=100.
         If dbCount = importedCount Then
-            bgWorker.ReportProgress(0, $"[OK] {def.Item2} ({sectionCode}): {dbCount} randuri")
+            bgWorker.ReportProgress(0, $"[OK] {def.sectionname} ({sectionCode}): {dbCount} randuri")
         Else
             bgWorker.ReportProgress(0, $"[X] {sectionCode}: CSV={importedCount}, DB={dbCount}")
         End If
