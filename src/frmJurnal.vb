@@ -179,9 +179,9 @@ Friend Class frmJurnal
                            Dim s = If(IsDBNull(v) OrElse v Is Nothing, "", v.ToString())
                            Return """" & s.Replace("""", """""") & """"
                        End Function
-            sb.AppendLine(String.Join(",", _tabel.Columns.Cast(Of DataColumn)().Select(Function(c) CStr(campCsv(c.ColumnName)))))
+            sb.AppendLine(String.Join(",", _tabel.Columns.Cast(Of DataColumn)().Select(Function(c) campCsv(c.ColumnName))))
             For Each dr As DataRow In _tabel.Rows
-                sb.AppendLine(String.Join(",", dr.ItemArray.Select(Function(v) CStr(campCsv(v)))))
+                sb.AppendLine(String.Join(",", dr.ItemArray.Select(Function(v) campCsv(v))))
             Next
             ' The encoder writes a UTF-8 byte-order mark before the text.
             Try

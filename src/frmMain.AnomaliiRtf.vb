@@ -136,7 +136,7 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             bgWorker.ReportProgress(0, String.Format("  [!] Importul tranzactiilor din spatele anomaliilor a esuat: {0}", ex.Message))
-            WriteDebugLog("Etapa 22c - import tranzactii anomalii: " & ex.ToString())
+            WriteDebugLog("Import tranzactii anomalii: " & ex.ToString())
         End Try
     End Sub
 
@@ -443,8 +443,7 @@ Partial Public Class frmMain
         ' Convert to relative twip widths, normalizing to total page width
         Dim relTwips As New List(Of Integer)
         For j As Integer = 0 To colStarts.Count - 1
-            Dim tw As Integer = CInt(CDbl(extractEnds(j)) / CDbl(maxLen) * 9500)
-            relTwips.Add(tw)
+            relTwips.Add(CInt(extractEnds(j) / maxLen * 9500))
         Next
 
         ' Header row — bold cells

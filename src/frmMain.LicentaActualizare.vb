@@ -1,5 +1,3 @@
-Imports evnovia.Planwise
-Imports evnovia.Trezorerie
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net.Http

@@ -9,7 +9,6 @@ Imports System.Text.RegularExpressions
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-#Disable Warning BC42105 ' Function doesn't return a value
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             InitializeDebugLog()
@@ -114,7 +113,6 @@ Partial Public Class frmMain
             Application.Exit()
         End Try
     End Sub
-#Enable Warning BC42105
 
     ''' <summary>
     ''' Leaves _debugLogFolder as Nothing when the folder cannot be created, so ActivateEncryptedLog
@@ -387,8 +385,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub WriteDebugLog(message As String)
         Try
-            Dim ts As DateTime = DateTime.Now
-            Dim timestamp As String = ts.ToString("HH:mm:ss.fff")
+            Dim timestamp As String = DateTime.Now.ToString("HH:mm:ss.fff")
             Dim mesajComplet As String = $"[{timestamp}] {message}"
 
             SyncLock _debugLogLock
@@ -466,7 +463,6 @@ Partial Public Class frmMain
         Return False
     End Function
 
-#Disable Warning BC42105
     ''' <summary>
     ''' Written in plain text, outside the encrypted log, so licence and DLL failures are recorded
     ''' even though the encrypted log is never activated in those cases. Newlines are flattened so
@@ -489,7 +485,6 @@ Partial Public Class frmMain
             Return Nothing
         End Try
     End Function
-#Enable Warning BC42105
 
     ''' <summary>
     ''' Returns an empty string when there is no file, so the message box omits the path hint.

@@ -426,8 +426,7 @@ Partial Public Class frmMain
                 If Not String.IsNullOrWhiteSpace(stdErr) Then
                     bgWorker.ReportProgress(0, "")
                     bgWorker.ReportProgress(0, "ERORI Python:")
-                    Dim errLines As String() = stdErr.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
-                    For Each errLine In errLines
+                    For Each errLine In stdErr.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
                         bgWorker.ReportProgress(0, "  " & errLine)
                     Next
                     WriteDebugLog($"[PY] stderr {scriptName}:{Environment.NewLine}{stdErr}")
