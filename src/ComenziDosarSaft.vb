@@ -381,10 +381,10 @@ Public NotInheritable Class ComenziDosarSaft
                 Adauga(cod, "RECREAT", "comanda lipsea din sectiune") : Return
             End If
             Dim mdText = Md5Text(textDosar), mdDescr = Md5Text(descrDosar)
-            Dim v = s.GetProperty("versiuni_anterioare_comanda"), d = s.GetProperty("versiuni_anterioare_descriere")
+            Dim versiuniComanda = s.GetProperty("versiuni_anterioare_comanda"), versiuniDescriere = s.GetProperty("versiuni_anterioare_descriere")
             ' The stored description may be replaced if it is blank or its hash matches a
             ' previously shipped version. Otherwise it counts as edited locally and is kept.
-            Dim descrInlocuibila = String.IsNullOrWhiteSpace(descrDosar) OrElse d.TryGetProperty(mdDescr, Nothing)
+            Dim descrInlocuibila = String.IsNullOrWhiteSpace(descrDosar) OrElse versiuniDescriere.TryGetProperty(mdDescr, Nothing)
             Dim descrLaZi = (mdDescr = s.GetProperty("md5_descriere").GetString)
             If mdText = s.GetProperty("md5_comanda").GetString Then
                 If descrLaZi OrElse Not descrInlocuibila Then
@@ -393,7 +393,7 @@ Public NotInheritable Class ComenziDosarSaft
                     Exec(Conn, $"UPDATE {Schema}.{tbl} SET description = @p0 WHERE id = 1", descriere)
                     Adauga(cod, "ACTUALIZAT", "descrierea comenzii adusa la versiunea curenta")
                 End If
-            ElseIf String.IsNullOrWhiteSpace(textDosar) OrElse v.TryGetProperty(mdText, Nothing) Then
+            ElseIf String.IsNullOrWhiteSpace(textDosar) OrElse versiuniComanda.TryGetProperty(mdText, Nothing) Then
                 Dim pastrDescr = Not descrLaZi AndAlso Not descrInlocuibila
                 If Debug IsNot Nothing Then
                     Debug.Invoke($"Comenzi dosar: {cod} - text anterior (md5 {mdText}) inlocuit; descriere (md5 {mdDescr}): " &

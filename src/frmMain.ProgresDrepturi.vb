@@ -138,10 +138,10 @@ Partial Public Class frmMain
         ' When stage 7 is reported, 7 of them are <= 7, so 7*100/12 gives 58. When stage 47 is
         ' reported, 11*100/12 gives 91. Dividing by Count + 1 keeps the last stage below 100. With
         ' no plan, the list holds only the reported stage, so the result is always 1*100/2 = 50.
-        Dim pe = If(_etapePlanificate IsNot Nothing AndAlso _etapePlanificate.Count > 0,
-                    _etapePlanificate, New List(Of Integer) From {etapa})
+        Dim planificate = If(_etapePlanificate IsNot Nothing AndAlso _etapePlanificate.Count > 0,
+                             _etapePlanificate, New List(Of Integer) From {etapa})
         ' cate etape planificate sunt <= etapa curenta
-        Dim procent = CInt(Math.Floor(pe.Where(Function(x) x <= etapa).Count * 100.0 / (pe.Count + 1)))
+        Dim procent = CInt(Math.Floor(planificate.Where(Function(x) x <= etapa).Count * 100.0 / (planificate.Count + 1)))
         ' clamp in [0, 99]: ultima etapa lasa loc pentru "Procesare completa!" (100%)
         procent = Math.Max(0, Math.Min(99, procent))
         ' procentul nu coboara sub ultimul afisat
@@ -254,16 +254,16 @@ Partial Public Class frmMain
     ''' rights never block it.
     ''' </summary>
     Private Function ModuleSectiuni() As List(Of (casuta As CheckBox, eticheta As String, sectiuni As List(Of (tabel As String, parinte As String))))
-        Dim simple = Function(grupParent As String) SectiuniSaft(grupParent).Select(Function(s) (tabel:=s.sectioncode, parinte:=s.parent)).ToList()
+        Dim sectiuniGrup = Function(grupParent As String) SectiuniSaft(grupParent).Select(Function(s) (tabel:=s.sectioncode, parinte:=s.parent)).ToList()
         Return New List(Of (casuta As CheckBox, eticheta As String, sectiuni As List(Of (tabel As String, parinte As String)))) From {
             (chkBalante, "Balante", New List(Of (tabel As String, parinte As String)) From {("BAL.AN.CURENT", "U.BAL.DT")}),
             (chkRJ, "Registru jurnal", New List(Of (tabel As String, parinte As String)) From {("RJ", "U.RJ.DT")}),
-            (chkClienti, "Clienti", simple("H")),
-            (chkFurnizori, "Furnizori", simple("J")),
-            (chkVanzari, "Vanzari", simple("N")),
-            (chkAchizitii, "Cumparari", simple("O")),
-            (chkPlati, "Plati / incasari", simple("I")),
-            (chkTaxe, "Taxe (TVA)", simple("K"))}
+            (chkClienti, "Clienti", sectiuniGrup("H")),
+            (chkFurnizori, "Furnizori", sectiuniGrup("J")),
+            (chkVanzari, "Vanzari", sectiuniGrup("N")),
+            (chkAchizitii, "Cumparari", sectiuniGrup("O")),
+            (chkPlati, "Plati / incasari", sectiuniGrup("I")),
+            (chkTaxe, "Taxe (TVA)", sectiuniGrup("K"))}
     End Function
 
     Private Sub AplicaDrepturiModule(Optional logheaza As Boolean = True)
